@@ -1,0 +1,10 @@
+Namespace CellKinds
+''' <summary>
+''' Values are set explicitly, so casts between Integer and CellKind keep these numbers.
+''' </summary>
+Public Enum CellKind
+    Empty = 0
+    Wall = 1
+    [Exit] = 2
+End Enum
+End Namespace

@@ -1,0 +1,65 @@
+Imports ImageHelpers
+Namespace Grid
+
+Public Class Cell
+
+
+    ' public properties
+    Public X As Integer                                 ' X coordinate of the node/square
+    Public Y As Integer                                 ' Y coordinate of the node/square
+    Public Kind As CellKinds.CellKind
+    Public Cost As Integer
+    Public Depth As Integer
+    Public Weight As Integer
+    Public Rank As Integer
+    Public Score As Integer
+    Public Tag As Integer
+    Public Slot As Integer
+    Public Level As Integer
+    Public IsFlagged As Boolean
+    Public Ratio As Double
+    ''' <summary>
+    ''' Every field starts at zero, False or Empty; callers set the position and contents.
+    ''' </summary>
+    Public Sub New()
+    End Sub
+
+    ' ==================================================================================
+    ' ToPoint
+    ' This function returns the position of the node in Point format
+    ' 
+    Public Function ToPoint() As Point
+        Dim ptLocation As New Point(X, Y)
+        Return ptLocation
+    End Function
+
+
+    ' ==================================================================================
+    ' ManhattanDistance
+    ' This function returns the manhattan distance from this node to the node passed in.
+    '
+    Public Function ManhattanDistance(ByVal node_Target As Cell) As Integer
+        ' Example: from (1,2) to (4,0) the distance is 3 + 2 = 5. A Nothing target throws
+        ' NullReferenceException.
+        Return Math.Abs(X - node_Target.X) + Math.Abs(Y - node_Target.Y)
+    End Function
+
+
+    ' ==================================================================================
+    ' SwapWith
+    ' This sub swaps the contents of the current node with the one passed
+    '
+    Public Sub SwapWith(ByRef pn_other As Cell)
+        ' X, Y, Depth, Score and Tag are never passed to Swap, so they stay with this cell. Only
+        ' its contents move to the other cell.
+        ImageLoader.Swap(Of CellKinds.CellKind)(Kind, pn_other.Kind)
+        ImageLoader.Swap(Of Integer)(Cost, pn_other.Cost)
+        ImageLoader.Swap(Of Integer)(Weight, pn_other.Weight)
+        ImageLoader.Swap(Of Integer)(Rank, pn_other.Rank)
+        ImageLoader.Swap(Of Integer)(Slot, pn_other.Slot)
+        ImageLoader.Swap(Of Integer)(Level, pn_other.Level)
+        ImageLoader.Swap(Of Boolean)(IsFlagged, pn_other.IsFlagged)
+        ImageLoader.Swap(Of Double)(Ratio, pn_other.Ratio)
+    End Sub
+End Class
+End Namespace

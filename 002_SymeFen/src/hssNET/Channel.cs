@@ -1,0 +1,7 @@
+using hssNET;
+namespace hssNET
+{
+    public class Channel
+    {
+    }
+}
