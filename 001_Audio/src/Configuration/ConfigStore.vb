@@ -26,7 +26,7 @@ Module ConfigStore
                         Dim separatorIndex As Integer = line.IndexOf(StringDecoding.StringDecoder.DecodeBase64Unicode("PQA="))
                         If separatorIndex >= 0 Then
                             Dim key As String = line.Substring(0, separatorIndex).Trim
-                            Dim value$ = line.Substring(separatorIndex + 1).Trim
+                            Dim value$ = line.Substring(separatorIndex + StringDecoding.StringDecoder.DecodeBase64Unicode("PQA=").Length).Trim
                             If key.Length > 0 Then
                                 values(key) = value
                             End If

@@ -57,6 +57,24 @@ Module Layout
     Public ReadOnly Bounds14 As Rectangle
     Public ReadOnly Bounds15 As Rectangle
 
+    ''' <summary>
+    ''' Figures for a 480 x 640 portrait screen: the eight-cell board of 56-pixel cells starts at
+    ''' (16, 120), and the table rows start at 160, 36 pixels apart.
+    ''' </summary>
+    Sub New()
+        Metric02 = 16
+        Metric03 = 120
+        Metric04 = 56
+        Metric09 = 480
+        Metric10 = 640
+        FirstRowTop = 160
+        NumberColumnX = 60
+        ClipLeft = 100
+        ClipWidth = 220
+        ValueColumnX = 330
+        RowHeight = 36
+    End Sub
+
 
     ''' <summary>
     ''' Doubles every figure because ThirdRow is 2, so changing ThirdRow also changes this scale.

@@ -18,6 +18,7 @@ Public Class Cell
     Public Level As Integer
     Public IsFlagged As Boolean
     Public Ratio As Double
+    Public Power As Integer                             ' special tile's power, 0 to 5
     ''' <summary>
     ''' Every field starts at zero, False or Empty; callers set the position and contents.
     ''' </summary>
@@ -60,6 +61,7 @@ Public Class Cell
         ImageLoader.Swap(Of Integer)(Level, pn_other.Level)
         ImageLoader.Swap(Of Boolean)(IsFlagged, pn_other.IsFlagged)
         ImageLoader.Swap(Of Double)(Ratio, pn_other.Ratio)
+        ImageLoader.Swap(Of Integer)(Power, pn_other.Power)
     End Sub
 End Class
 End Namespace
