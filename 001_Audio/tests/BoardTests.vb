@@ -54,7 +54,8 @@ Public Class BoardTests
         Assert.Contains(moves, Function(m) m.Start = New Point(0, 0) AndAlso m.End = New Point(1, 0))
         Assert.Contains(moves, Function(m) m.Start = New Point(0, 0) AndAlso m.End = New Point(0, 1))
         For power As Integer = 2 To 5
-            Assert.Contains(moves, Function(m) m.Start = New Point(7, power) AndAlso m.End = m.Start)
+            Dim own As New Point(7, power)
+            Assert.Contains(moves, Function(m) m.Start = own AndAlso m.End = own)
         Next
     End Sub
 
