@@ -27,7 +27,7 @@ Public Class RowListControl
             Dim rect As New Rectangle(Geometry2.Layout.ClipLeft, rowTop, Geometry2.Layout.ClipWidth, 100)
             ' Narrowing the clip cuts long names at the column edge. Restoring it afterwards keeps
             ' the score drawn unclipped.
-            e.Graphics.Clip = New Region(rect)
+            e.Graphics.SetClip(rect)
             e.Graphics.DrawString(PageStore.RecentPages.GetPageName(index), font, brush, rect.Left, rect.Top)
             e.Graphics.Clip = savedClip
             Dim save$ = ImageHelpers.ImageLoader.FormatWithSeparators(PageStore.RecentPages.GetPageScore(index))
@@ -36,6 +36,9 @@ Public Class RowListControl
             ' Row n is drawn at FirstRowTop + n * RowHeight.
             rowTop += Geometry2.Layout.RowHeight
         Next
+        font.Dispose()
+        brush.Dispose()
+        savedClip.Dispose()
     End Sub
 End Class
 End Namespace

@@ -120,22 +120,26 @@ Friend Class GameScreen
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         MyBase.OnPaint(e)
         Dim size As Integer = Geometry2.Layout.Metric04
+        Dim wallPen As New Pen(Color.White, 5), selectedPen As New Pen(Color.White, 3)
         For Each gem As Grid.Cell In Game.GetAllCells()
             Dim bounds As New Rectangle(gem.Score + gem.Weight, gem.Tag + gem.Rank, size, size)
             Dim fill As New SolidBrush(TileColors(gem.Cost))
             e.Graphics.FillRectangle(fill, Rectangle.Inflate(bounds, -2, -2))
             If gem.Kind = CellKinds.CellKind.Wall Then
                 ' A Wall wears a thick white frame.
-                e.Graphics.DrawRectangle(New Pen(Color.White, 5), Rectangle.Inflate(bounds, -6, -6))
+                e.Graphics.DrawRectangle(wallPen, Rectangle.Inflate(bounds, -6, -6))
             ElseIf gem.Kind = CellKinds.CellKind.Exit Then
                 ' A stopper is black, with its Power in its colour.
                 e.Graphics.FillRectangle(Brushes.Black, Rectangle.Inflate(bounds, -6, -6))
                 e.Graphics.DrawString(CStr(gem.Power), Game.Fonts(0), fill, bounds.X + size \ 3, bounds.Y + size \ 4)
             End If
             If gem Is Game.SelectedCell Then
-                e.Graphics.DrawRectangle(New Pen(Color.White, 3), bounds)
+                e.Graphics.DrawRectangle(selectedPen, bounds)
             End If
+            fill.Dispose()
         Next
+        wallPen.Dispose()
+        selectedPen.Dispose()
         For Each label As Effects.Style In Game.FloatingTexts
             e.Graphics.DrawString(label.Text, Game.Fonts(0), label.Fill, label.Order, label.Left)
         Next
