@@ -997,7 +997,7 @@ Stage2:
                     maxY = Math.Min(gem.Y + 1, 7)
                     For x = minX To maxX
                         For y = minY To maxY
-                            If (Not area.Contains(Me.Cells(x, y))) Then
+                            If (Not area.Contains(Me.Cells(x, y)) AndAlso Not added.Contains(Me.Cells(x, y))) Then
                                 added.Add(Me.Cells(x, y))
                             End If
                         Next
