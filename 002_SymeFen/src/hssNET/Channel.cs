@@ -1,4 +1,3 @@
-using hssNET;
 namespace hssNET
 {
     public class Channel
