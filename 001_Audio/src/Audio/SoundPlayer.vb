@@ -41,9 +41,9 @@ Module SoundPlayer
 #End Region
 
     ' Declare our three speaker objects
-    Private m_speByte(2) As Speaker
+    Private m_speakers(2) As Speaker
     ' Declare our array for all our sounds to be loaded into
-    Private m_sndByte(SoundSlotCount - 1) As Sound
+    Private m_sounds(SoundSlotCount - 1) As Sound
 
     Public Sub Initialize()
         ' In this sub we will load all our sounds from files into our sound object array
@@ -56,10 +56,8 @@ Module SoundPlayer
 
         ' Create the 3 speakers 
         For nCount = 0 To 2
-            m_speByte(nCount) = New Speaker()
-            ' The second argument is SoundSlot16 used only for its value 16; it does not refer to
-            ' a sound slot.
-            m_speByte(nCount).open(Convert.ToUInt32(22050), Convert.ToUInt32(SoundSlot16), False, Convert.ToUInt32(0), Convert.ToUInt32(8))
+            m_speakers(nCount) = New Speaker()
+            m_speakers(nCount).open(22050, 16, False, 0, 8)
         Next nCount
 
 
@@ -70,10 +68,10 @@ Module SoundPlayer
             Dim stSound As String = GetSoundFile(nCount)
 
             ' Create a new sound object for this cell
-            m_sndByte(nCount) = New Sound
+            m_sounds(nCount) = New Sound
             ' Each file path is the resources path, then a decoded string, then the file name from
             ' GetSoundFile.
-            m_sndByte(nCount).load(stPath & StringDecoder.DecodeBase64Unicode("LwA=") & stSound, Convert.ToUInt32(1))
+            m_sounds(nCount).load(stPath & StringDecoder.DecodeBase64Unicode("LwA=") & stSound, 1)
         Next nCount
     End Sub
 
@@ -87,33 +85,31 @@ Module SoundPlayer
         ' Any ID without a Case returns vbNullString, so its load gets a path with no file name.
         stSound = vbNullString
 
-        ' Each Case number is the SoundSlot constant with the same value; renumbering one side
-        ' breaks the pairing.
         Select Case nSoundID
-            Case 0 : stSound = StringDecoder.DecodeBase64Unicode("YwBsAGkAYwBrAC4AdwBhAHYA")
-            Case 1 : stSound = StringDecoder.DecodeBase64Unicode("ZABlAHMAdAByAHUAYwB0AC4AdwBhAHYA")
-            Case 2 : stSound = StringDecoder.DecodeBase64Unicode("ZAByAG8AcAAuAHcAYQB2AA==")
-            Case 3 : stSound = StringDecoder.DecodeBase64Unicode("ZQB4AGMAZQBsAGwAZQBuAHQALgB3AGEAdgA=")
-            Case 4 : stSound = StringDecoder.DecodeBase64Unicode("ZQB4AHAAbABvAHMAaQBvAG4ALgB3AGEAdgA=")
-            Case 5 : stSound = StringDecoder.DecodeBase64Unicode("ZwBvAC4AdwBhAHYA")
-            Case 6 : stSound = StringDecoder.DecodeBase64Unicode("ZwBvAG8AZAAuAHcAYQB2AA==")
-            Case 7 : stSound = StringDecoder.DecodeBase64Unicode("aQBuAGMAcgBlAGQAaQBiAGwAZQAuAHcAYQB2AA==")
-            Case 8 : stSound = StringDecoder.DecodeBase64Unicode("bABlAHYAZQBsAGQAbwBuAGUALgB3AGEAdgA=")
-            Case 9 : stSound = StringDecoder.DecodeBase64Unicode("bQBhAGcAaQBjADQALgB3AGEAdgA=")
-            Case 10 : stSound = StringDecoder.DecodeBase64Unicode("bQBhAGcAaQBjADUALgB3AGEAdgA=")
-            Case 11 : stSound = StringDecoder.DecodeBase64Unicode("bgBvAG0AbwB2AGUALgB3AGEAdgA=")
-            Case 12 : stSound = StringDecoder.DecodeBase64Unicode("bQBhAGcAaQBjADUALgB3AGEAdgA=")
-            Case 13 : stSound = StringDecoder.DecodeBase64Unicode("bQBhAGcAaQBjADUALgB3AGEAdgA=")
-            Case 14 : stSound = StringDecoder.DecodeBase64Unicode("agBhAGMAawBwAG8AdAAuAHcAYQB2AA==")
-            Case 15 : stSound = StringDecoder.DecodeBase64Unicode("ZwBhAG0AZQBvAHYAZQByAC4AdwBhAHYA")
-            Case 16 : stSound = StringDecoder.DecodeBase64Unicode("bQB5AHMAdABlAHIAeQAuAHcAYQB2AA==")
-            Case 17 : stSound = StringDecoder.DecodeBase64Unicode("bABhAG4AZABlAGQAMQAuAHcAYQB2AA==")
-            Case 18 : stSound = StringDecoder.DecodeBase64Unicode("bABhAG4AZABlAGQAMgAuAHcAYQB2AA==")
-            Case 19 : stSound = StringDecoder.DecodeBase64Unicode("bABhAG4AZABlAGQAMwAuAHcAYQB2AA==")
-            Case 20 : stSound = StringDecoder.DecodeBase64Unicode("bABhAG4AZABlAGQANAAuAHcAYQB2AA==")
-            Case 21 : stSound = StringDecoder.DecodeBase64Unicode("UAB1AGwAbABTAGwAbwB0AC4AdwBhAHYA")
-            Case 22 : stSound = StringDecoder.DecodeBase64Unicode("dABpAGMAawB0AG8AYwBrAC4AdwBhAHYA")
-            Case 23 : stSound = StringDecoder.DecodeBase64Unicode("cwBjAGgAbwBvAGwAYgBlAGwAbAAuAHcAYQB2AA==")
+            Case SoundSlot0 : stSound = StringDecoder.DecodeBase64Unicode("YwBsAGkAYwBrAC4AdwBhAHYA")
+            Case SoundSlot1 : stSound = StringDecoder.DecodeBase64Unicode("ZABlAHMAdAByAHUAYwB0AC4AdwBhAHYA")
+            Case SoundSlot2 : stSound = StringDecoder.DecodeBase64Unicode("ZAByAG8AcAAuAHcAYQB2AA==")
+            Case SoundSlot3 : stSound = StringDecoder.DecodeBase64Unicode("ZQB4AGMAZQBsAGwAZQBuAHQALgB3AGEAdgA=")
+            Case SoundSlot4 : stSound = StringDecoder.DecodeBase64Unicode("ZQB4AHAAbABvAHMAaQBvAG4ALgB3AGEAdgA=")
+            Case SoundSlot5 : stSound = StringDecoder.DecodeBase64Unicode("ZwBvAC4AdwBhAHYA")
+            Case SoundSlot6 : stSound = StringDecoder.DecodeBase64Unicode("ZwBvAG8AZAAuAHcAYQB2AA==")
+            Case SoundSlot7 : stSound = StringDecoder.DecodeBase64Unicode("aQBuAGMAcgBlAGQAaQBiAGwAZQAuAHcAYQB2AA==")
+            Case SoundSlot8 : stSound = StringDecoder.DecodeBase64Unicode("bABlAHYAZQBsAGQAbwBuAGUALgB3AGEAdgA=")
+            Case SoundSlot9 : stSound = StringDecoder.DecodeBase64Unicode("bQBhAGcAaQBjADQALgB3AGEAdgA=")
+            Case SoundSlot10 : stSound = StringDecoder.DecodeBase64Unicode("bQBhAGcAaQBjADUALgB3AGEAdgA=")
+            Case SoundSlot11 : stSound = StringDecoder.DecodeBase64Unicode("bgBvAG0AbwB2AGUALgB3AGEAdgA=")
+            Case SoundSlot12 : stSound = StringDecoder.DecodeBase64Unicode("bQBhAGcAaQBjADUALgB3AGEAdgA=")
+            Case SoundSlot13 : stSound = StringDecoder.DecodeBase64Unicode("bQBhAGcAaQBjADUALgB3AGEAdgA=")
+            Case SoundSlot14 : stSound = StringDecoder.DecodeBase64Unicode("agBhAGMAawBwAG8AdAAuAHcAYQB2AA==")
+            Case SoundSlot15 : stSound = StringDecoder.DecodeBase64Unicode("ZwBhAG0AZQBvAHYAZQByAC4AdwBhAHYA")
+            Case SoundSlot16 : stSound = StringDecoder.DecodeBase64Unicode("bQB5AHMAdABlAHIAeQAuAHcAYQB2AA==")
+            Case SoundSlot17 : stSound = StringDecoder.DecodeBase64Unicode("bABhAG4AZABlAGQAMQAuAHcAYQB2AA==")
+            Case SoundSlot18 : stSound = StringDecoder.DecodeBase64Unicode("bABhAG4AZABlAGQAMgAuAHcAYQB2AA==")
+            Case SoundSlot19 : stSound = StringDecoder.DecodeBase64Unicode("bABhAG4AZABlAGQAMwAuAHcAYQB2AA==")
+            Case SoundSlot20 : stSound = StringDecoder.DecodeBase64Unicode("bABhAG4AZABlAGQANAAuAHcAYQB2AA==")
+            Case SoundSlot21 : stSound = StringDecoder.DecodeBase64Unicode("UAB1AGwAbABTAGwAbwB0AC4AdwBhAHYA")
+            Case SoundSlot22 : stSound = StringDecoder.DecodeBase64Unicode("dABpAGMAawB0AG8AYwBrAC4AdwBhAHYA")
+            Case SoundSlot23 : stSound = StringDecoder.DecodeBase64Unicode("cwBjAGgAbwBvAGwAYgBlAGwAbAAuAHcAYQB2AA==")
         End Select
 
         ' Return 
@@ -126,7 +122,7 @@ Module SoundPlayer
     ''' </summary>
     Public Sub PlaySound(ByVal nSound As Integer, Optional ByVal nSpeaker As Integer = Channel0)
         ' This sub will start a sound playing
-        m_speByte(nSpeaker).playSound(m_sndByte(nSound))
+        m_speakers(nSpeaker).playSound(m_sounds(nSound))
     End Sub
 
     ''' <summary>
@@ -134,7 +130,7 @@ Module SoundPlayer
     ''' </summary>
     Public Sub StopChannel(ByVal nSpeaker As Integer)
         ' Stop all the sounds on this speaker
-        m_speByte(nSpeaker).stopSounds()
+        m_speakers(nSpeaker).stopSounds()
     End Sub
 
     ''' <summary>
@@ -142,12 +138,12 @@ Module SoundPlayer
     ''' first.
     ''' </summary>
     Public Sub StopAll()
-        Dim nSound As Integer
+        Dim nSpeaker As Integer
 
         ' Stop all the sounds
-        For nSound = 0 To 2
-            m_speByte(nSound).stopSounds()
-        Next nSound
+        For nSpeaker = 0 To 2
+            m_speakers(nSpeaker).stopSounds()
+        Next nSpeaker
     End Sub
 
 End Module

@@ -1,3 +1,4 @@
+Imports Audio
 Imports CellKinds
 Imports Counters
 Imports Effects
@@ -456,17 +457,17 @@ doChecks:
             If (gem.Kind = CellKind.Exit) Then
                 ' Gem stoppers cancel any current selection
                 If (gem.Power = 2) Then
-                    Audio.SoundPlayer.PlaySound(12, 0)
+                    Audio.SoundPlayer.PlaySound(SoundSlot12, Channel0)
                     Me.SelectedCell = Nothing
                     Me.StartBomb(gem)
                     Return
                 ElseIf (gem.Power = 3) Then
-                    Audio.SoundPlayer.PlaySound(13, 0)
+                    Audio.SoundPlayer.PlaySound(SoundSlot13, Channel0)
                     Me.SelectedCell = Nothing
                     Me.StartConvert(gem)
                     Return
                 ElseIf (gem.Power = 4) Then
-                    Audio.SoundPlayer.PlaySound(16, 2)
+                    Audio.SoundPlayer.PlaySound(SoundSlot16, Channel2)
                     Me.SelectedCell = Nothing
                     Me.StartCountdown(gem)
                     Return
@@ -500,7 +501,7 @@ doChecks:
                 If (previousSelectedGem IsNot Nothing) Then
                     Me.SelectedCell = Nothing
                 End If
-                Audio.SoundPlayer.PlaySound(0, 0)
+                Audio.SoundPlayer.PlaySound(SoundSlot0, Channel0)
                 If (gem IsNot previousSelectedGem) Then
                     Me.SelectedCell = gem
                 End If
@@ -794,9 +795,9 @@ doChecks:
             End If
             If (gemLine.Count = 5) Then
                 Me.ShowFloatingText(StringDecoder.DecodeBase64Unicode("SgBhAGMAawBwAG8AdAA="), gemLine(2))
-                Audio.SoundPlayer.PlaySound(14, 0)
+                Audio.SoundPlayer.PlaySound(SoundSlot14, Channel0)
             Else
-                Audio.SoundPlayer.PlaySound(1, 0)
+                Audio.SoundPlayer.PlaySound(SoundSlot1, Channel0)
             End If
 
             hasWall = False
@@ -882,15 +883,15 @@ doChecks:
             ' checked first, so a jump past several thresholds gives only the highest sound and
             ' colour.
             If (previousScore < Me.HighThreshold And Me.TurnScore >= Me.HighThreshold) Then
-                Audio.SoundPlayer.PlaySound(7, 0)
+                Audio.SoundPlayer.PlaySound(SoundSlot7, Channel0)
                 textBrush = Me.GreenBrush
                 message = ""
             ElseIf (previousScore < Me.MidThreshold And Me.TurnScore >= Me.MidThreshold) Then
-                Audio.SoundPlayer.PlaySound(3, 0)
+                Audio.SoundPlayer.PlaySound(SoundSlot3, Channel0)
                 textBrush = Me.CoralBrush
                 message = ""
             ElseIf (previousScore < Me.LowThreshold And Me.TurnScore >= Me.LowThreshold) Then
-                Audio.SoundPlayer.PlaySound(6, 0)
+                Audio.SoundPlayer.PlaySound(SoundSlot6, Channel0)
                 textBrush = Me.KhakiBrush
                 message = ""
             End If
@@ -951,7 +952,7 @@ doChecks:
         ''' cell, which is not Exit, so lineColor below is always set.
         ''' </summary>
         Public Sub ExplodeArea(ByVal gemLine As List(Of Cell))
-            Audio.SoundPlayer.PlaySound(4, 0)
+            Audio.SoundPlayer.PlaySound(SoundSlot4, Channel0)
             Dim first As Cell = gemLine(0)
             Dim last As Cell = gemLine(gemLine.Count - 1)
             Dim x As Integer = 0
@@ -1181,7 +1182,7 @@ Redo:
             Me.Freezing.Delay = 16 + Me.Rng.Next Mod 8
             gem.Kind = CType(0, CellKind)
             gem.Cost = Me.RandomTileValue
-            Audio.SoundPlayer.PlaySound(21, 0)
+            Audio.SoundPlayer.PlaySound(SoundSlot21, Channel0)
         End Sub
 #End Region
 #Region "Steal"
@@ -1253,13 +1254,13 @@ Redo:
                     ' Make sure the bomb gets a different color
                     tile.Cost = Me.RandomTileValue
                 Loop While (tile.Cost = oldCost)
-                Audio.SoundPlayer.PlaySound(9, 0)
+                Audio.SoundPlayer.PlaySound(SoundSlot9, Channel0)
             Else
                 ' Morph into stopper 
                 tile.Kind = CellKind.Exit
                 ' Values 0 to 5 cover every Power handled in OnCellSelected and GetHintMoves.
                 tile.Power = Me.Rng.Next Mod 6
-                Audio.SoundPlayer.PlaySound(10, 0)
+                Audio.SoundPlayer.PlaySound(SoundSlot10, Channel0)
             End If
         End Sub
 #End Region
