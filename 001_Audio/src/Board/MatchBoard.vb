@@ -174,7 +174,7 @@ Namespace Board
             Dim lineLength As Integer
             Dim found As List(Of Cell)
 
-            For lineLength = 5 To 3 Step -1
+            For lineLength = 5 To MinMatch Step -1
                 found = Me.FindMatchLine(lineLength, New Span(0, 7), New Span(0, 7), True, True)
                 If (found.Count > 0) Then
                     Return True
@@ -204,8 +204,8 @@ Namespace Board
 
                 For y = 0 To 7
                     For x = 0 To 7
-                        ' Kind 0 also clears any special tiles left from a previous board.
-                        Me.Cells(x, y).Kind = 0
+                        ' Empty also clears any special tiles left from a previous board.
+                        Me.Cells(x, y).Kind = CellKind.Empty
                         Me.Cells(x, y).Cost = Me.RandomTileValue
                         Me.Cells(x, y).Weight = 0
                         Me.Cells(x, y).Rank = 0
@@ -216,7 +216,7 @@ Namespace Board
 
                 found = New List(Of Cell)
                 Do
-                    For lineLength = 5 To 3 Step -1
+                    For lineLength = 5 To MinMatch Step -1
                         found = Me.FindMatchLine(lineLength, New Span(0, 7), New Span(0, 7), True, True)
                         If (found.Count > 0) Then
 
@@ -251,14 +251,12 @@ Namespace Board
         End Function
 
         Public Function GetAllCells() As List(Of Cell)
-            Dim gem As Cell
             Dim gems As New List(Of Cell)
 
             For y As Integer = 0 To 7
 
                 For x As Integer = 0 To 7
-                    gem = Me.Cells(x, y)
-                    gems.Add(gem)
+                    gems.Add(Me.Cells(x, y))
                 Next
             Next
             Return gems
@@ -417,7 +415,7 @@ doChecks:
                             ' Only trailing Power 1 stoppers survive a break, since they can still
                             ' start the next line. When every cell is one, j ends at -1 and
                             ' nothing is removed.
-                            For j = Fix(line.Count) - 1 To 0 Step -1
+                            For j = line.Count - 1 To 0 Step -1
                                 If (line(j).Kind <> CellKind.Exit OrElse line(j).Power <> 1) Then
                                     Exit For
                                 End If
@@ -529,7 +527,7 @@ doChecks:
         End Function
 
 
-#Region "SwitchBoats"
+#Region "Hint Moves"
         ''' <summary>
         ''' Each Segment runs from the cell to move to the cell it swaps with. Power 2 to 5 stoppers
         ''' get a zero-length segment because clicking them is a move on its own. This assumes no
@@ -564,7 +562,7 @@ doChecks:
                 Dim second As Cell = pair(1)
 
                 ' get the color
-                lineColor = Me.WildcardValue
+                lineColor = WildcardValue
                 ' When both cells are Power 1 stoppers the colour stays WildcardValue, and
                 ' IsMatchingCell then accepts any cell on the board.
                 If (first.Kind <> CellKind.Exit) Then
@@ -652,7 +650,7 @@ doChecks:
                 Dim second As Cell = pair(1)
 
                 ' get the color
-                lineColor = Me.WildcardValue
+                lineColor = WildcardValue
                 If (first.Kind <> CellKind.Exit) Then
                     lineColor = first.Cost
                 ElseIf (second.Kind <> CellKind.Exit) Then
@@ -754,7 +752,7 @@ doChecks:
         Public Function TryClearMatch() As Boolean
             Dim line As New List(Of Cell)
             Dim lineLength As Integer
-            For lineLength = 5 To 3 Step -1
+            For lineLength = 5 To MinMatch Step -1
 
                 line = Me.FindMatchLine(lineLength, New Span(0, 7), New Span(0, 7), True, True)
 
@@ -842,13 +840,13 @@ doChecks:
             Static pointTable(,) As Integer = {{5, 15, 45}, {15, 50, 150}, {10, 30, 100}, {25, 75, 200}, {2, 6, 15}, {1, 3, 10}, {3, 10, 30}, {100, 350, 1000}, {7, 20, 60}, {250, 1250, 5000}, {50, 150, 500}}
 
             ' Line length is: - 3, 4, 5 
-            If (lineLength < 3) Then
-                lineLength = 3
+            If (lineLength < MinMatch) Then
+                lineLength = MinMatch
             End If
             If (lineLength > 5) Then
                 lineLength = 5
             End If
-            Return pointTable(color, lineLength - 3)
+            Return pointTable(color, lineLength - MinMatch)
         End Function
         ''' <summary>
         ''' Scales points by 1 + ComboLevel/3 and rounds with CInt: 15 points at ComboLevel 2 give
@@ -869,10 +867,7 @@ doChecks:
             Me.TurnScore += points
             Me.TotalScore += points
 
-            Dim tempTextPricePoints As String
-            tempTextPricePoints = String.Format(StringDecoder.DecodeBase64Unicode("ewAwADoARAB9AA=="), points)
-
-            Me.ShowFloatingText(tempTextPricePoints, gem)
+            Me.ShowFloatingText(String.Format(StringDecoder.DecodeBase64Unicode("ewAwADoARAB9AA=="), points), gem)
 
 
             ' Threshold messages
@@ -905,13 +900,13 @@ doChecks:
 
 #End Region
 #Region "Solar Flare"
-        Public Sub StartRemoval(ByVal gemLine As List(Of Cell), ByVal allGems As Boolean, ByVal bigExplosion As Boolean, ByVal bastBackgroundBoost As Integer)
+        Public Sub StartRemoval(ByVal gemLine As List(Of Cell), ByVal allGems As Boolean, ByVal bigExplosion As Boolean, ByVal blastBackgroundBoost As Integer)
             Me.Removal.IsActive = True
             Me.Removal.Cells = gemLine
             Me.Removal.IsFullBoard = allGems
-            Me.Removal.Score = bastBackgroundBoost
+            Me.Removal.Score = blastBackgroundBoost
             ' Continues is False for a full-board removal or a 64-cell line.
-            Me.Removal.Continues = (If((allGems OrElse gemLine.Count = 64), 0, 1) <> 0)
+            Me.Removal.Continues = Not (allGems OrElse gemLine.Count = 64)
             If (bigExplosion) Then
                 Me.Removal.BaseSpeed = 0.8
                 Me.Removal.SlowSpeed = 0.4
@@ -925,7 +920,7 @@ doChecks:
         End Sub
 #End Region
 #Region "Slam"
-        Public Sub StartSwap(ByVal gemFrom As Cell, ByVal gemTo As Cell, can As Boolean)
+        Public Sub StartSwap(ByVal gemFrom As Cell, ByVal gemTo As Cell, ByVal canReverse As Boolean)
             Me.Swap.IsActive = True
             Me.Swap.From = gemFrom
             Me.Swap.To = gemTo
@@ -934,14 +929,14 @@ doChecks:
 
             ' Per-frame offset in pixels: a move from x=4 to x=3 gives Metric04/6 per frame, one
             ' full cell over the six frames. From is the cell clicked second.
-            Me.Swap.DeltaX = CDbl(((gemFrom.X - gemTo.X) / Me.Swap.TotalFrames)) * Geometry2.Layout.Metric04
-            Me.Swap.DeltaY = CDbl((gemFrom.Y - gemTo.Y) / Me.Swap.TotalFrames) * Geometry2.Layout.Metric04
+            Me.Swap.DeltaX = (gemFrom.X - gemTo.X) / Me.Swap.TotalFrames * Geometry2.Layout.Metric04
+            Me.Swap.DeltaY = (gemFrom.Y - gemTo.Y) / Me.Swap.TotalFrames * Geometry2.Layout.Metric04
 
             Me.Swap.FromX = gemFrom.Weight
             Me.Swap.FromY = gemFrom.Rank
             Me.Swap.ToX = gemTo.Weight
             Me.Swap.ToY = gemTo.Rank
-            Me.Swap.IsReverse = can
+            Me.Swap.IsReverse = canReverse
 
         End Sub
 #End Region
@@ -1084,7 +1079,7 @@ Stage2:
                     ' Power is 0 to 5 from MarkSpecialTile, matching the six KindCounts slots.
                     Me.Clearing.KindCounts(gem.Power) += 1
                 End If
-                gem.Kind = 0
+                gem.Kind = CellKind.Empty
                 gem.Depth = gem.Cost
                 For k = 0 To 1
                     Dim particle As New Stats
@@ -1142,7 +1137,7 @@ Redo:
 
                     ' Visited gets every plain gem of the target colour plus the clicked cell
                     ' itself, even when that cell is special.
-                    If ((tile.Cost = Me.Spreading.TargetType AndAlso tile.Kind = 0) OrElse tile Is gemRightClicked) Then
+                    If ((tile.Cost = Me.Spreading.TargetType AndAlso tile.Kind = CellKind.Empty) OrElse tile Is gemRightClicked) Then
                         Me.Spreading.Visited.Add(tile)
                     End If
                 Next
@@ -1167,7 +1162,7 @@ Redo:
             Me.Converting.Step = 0
             ' The clicked stopper turns into a plain random gem at once, before the animation
             ' runs.
-            gem.Kind = CType(0, CellKind)
+            gem.Kind = CellKind.Empty
             gem.Cost = Me.RandomTileValue
         End Sub
 #End Region
@@ -1180,7 +1175,7 @@ Redo:
             Me.Freezing.Counter = 0
             ' Delay ranges from 16 to 23.
             Me.Freezing.Delay = 16 + Me.Rng.Next Mod 8
-            gem.Kind = CType(0, CellKind)
+            gem.Kind = CellKind.Empty
             gem.Cost = Me.RandomTileValue
             Audio.SoundPlayer.PlaySound(SoundSlot21, Channel0)
         End Sub
@@ -1215,7 +1210,7 @@ Redo:
             End If
 
             ' Wildcard?
-            If ((color = Me.WildcardValue)) Then
+            If ((color = WildcardValue)) Then
                 Return True
             End If
 
@@ -1232,7 +1227,7 @@ Redo:
         ''' stopper otherwise, and five or more always gives a stopper.
         ''' </summary>
         Public Sub MarkSpecialTile(ByVal line As List(Of Cell))
-            If (line.Count <= 3) Then
+            If (line.Count <= MinMatch) Then
                 Return
             End If
 
@@ -1241,7 +1236,7 @@ Redo:
             tile.IsFlagged = True
             Dim makeBomb As Boolean
             If (line.Count = 4) Then
-                makeBomb = If(CBool(Me.Rng.Next Mod 2), True, False)
+                makeBomb = CBool(Me.Rng.Next Mod 2)
             Else
                 makeBomb = False
             End If
