@@ -132,10 +132,10 @@ Namespace Board
                 For x As Integer = 0 To 7
                     Me.Cells(x, y).X = x
                     Me.Cells(x, y).Y = y
-                    ' Score and Tag hold the cell's screen x and y, so column 3 sits at Metric02 +
-                    ' 3·Metric04.
-                    Me.Cells(x, y).Score = Geometry2.Layout.Metric02 + x * Geometry2.Layout.Metric04
-                    Me.Cells(x, y).Tag = Geometry2.Layout.Metric03 + y * Geometry2.Layout.Metric04
+                    ' Score and Tag hold the cell's screen x and y, so column 3 sits at BoardLeft +
+                    ' 3·CellSize.
+                    Me.Cells(x, y).Score = Geometry2.Layout.BoardLeft + x * Geometry2.Layout.CellSize
+                    Me.Cells(x, y).Tag = Geometry2.Layout.BoardTop + y * Geometry2.Layout.CellSize
                 Next
             Next
 
@@ -144,8 +144,8 @@ Namespace Board
                     ' Gems
                     Me.InitialCells(x, y).X = x
                     Me.InitialCells(x, y).Y = y
-                    Me.InitialCells(x, y).Score = Geometry2.Layout.Metric02 + x * Geometry2.Layout.Metric04
-                    Me.InitialCells(x, y).Tag = Geometry2.Layout.Metric03 + y * Geometry2.Layout.Metric04
+                    Me.InitialCells(x, y).Score = Geometry2.Layout.BoardLeft + x * Geometry2.Layout.CellSize
+                    Me.InitialCells(x, y).Tag = Geometry2.Layout.BoardTop + y * Geometry2.Layout.CellSize
                     Me.InitialCells(x, y).Weight = 0
                     Me.InitialCells(x, y).Rank = 0
                     Me.InitialCells(x, y).Ratio = 1.0
@@ -295,26 +295,26 @@ Namespace Board
                 ' Order is the horizontal position and Left the vertical one, built from the same
                 ' metrics as Cell.Score and Cell.Tag. Each gets up to one cell of jitter either
                 ' way, and Order is then shifted by half the text width to centre it.
-                label.Order = Geometry2.Layout.Metric09 \ 2 + Me.Rng.Next Mod (Geometry2.Layout.Metric04 * 2) - Geometry2.Layout.Metric04 - label.Padding \ 2
-                label.Left = Geometry2.Layout.Metric10 \ 2 + Me.Rng.Next Mod (Geometry2.Layout.Metric04 * 2) - Geometry2.Layout.Metric04
+                label.Order = Geometry2.Layout.ScreenWidth \ 2 + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize - label.Padding \ 2
+                label.Left = Geometry2.Layout.ScreenHeight \ 2 + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize
             Else
-                label.Order = gem.Score + Me.Rng.Next Mod (Geometry2.Layout.Metric04 * 2) - Geometry2.Layout.Metric04 - label.Padding \ 2
-                label.Left = gem.Tag + Me.Rng.Next Mod (Geometry2.Layout.Metric04 * 2) - Geometry2.Layout.Metric04
+                label.Order = gem.Score + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize - label.Padding \ 2
+                label.Left = gem.Tag + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize
             End If
 
             ' A position too close to the top or left is moved two cells in, not one. The far
-            ' limits keep the text inside Metric09 and the eight rows.
-            If (label.Order < Geometry2.Layout.Metric04) Then
-                label.Order = Geometry2.Layout.Metric04 * 2
+            ' limits keep the text inside ScreenWidth and the eight rows.
+            If (label.Order < Geometry2.Layout.CellSize) Then
+                label.Order = Geometry2.Layout.CellSize * 2
             End If
-            If (label.Order > Geometry2.Layout.Metric09 - Geometry2.Layout.Metric04 * 2) Then
-                label.Order = Geometry2.Layout.Metric09 - Geometry2.Layout.Metric04 * 2
+            If (label.Order > Geometry2.Layout.ScreenWidth - Geometry2.Layout.CellSize * 2) Then
+                label.Order = Geometry2.Layout.ScreenWidth - Geometry2.Layout.CellSize * 2
             End If
-            If (label.Left < Geometry2.Layout.Metric04) Then
-                label.Left = Geometry2.Layout.Metric04 * 2
+            If (label.Left < Geometry2.Layout.CellSize) Then
+                label.Left = Geometry2.Layout.CellSize * 2
             End If
-            If (label.Left + label.BorderWidth > Geometry2.Layout.Metric03 + 8 * Geometry2.Layout.Metric04) Then
-                label.Left = Geometry2.Layout.Metric03 + 8 * Geometry2.Layout.Metric04 - label.BorderWidth
+            If (label.Left + label.BorderWidth > Geometry2.Layout.BoardTop + 8 * Geometry2.Layout.CellSize) Then
+                label.Left = Geometry2.Layout.BoardTop + 8 * Geometry2.Layout.CellSize - label.BorderWidth
             End If
             Me.FloatingTexts.Add(label)
         End Sub
@@ -927,10 +927,10 @@ doChecks:
             Me.Swap.Frame = 0
             Me.Swap.TotalFrames = 6
 
-            ' Per-frame offset in pixels: a move from x=4 to x=3 gives Metric04/6 per frame, one
+            ' Per-frame offset in pixels: a move from x=4 to x=3 gives CellSize/6 per frame, one
             ' full cell over the six frames. From is the cell clicked second.
-            Me.Swap.DeltaX = (gemFrom.X - gemTo.X) / Me.Swap.TotalFrames * Geometry2.Layout.Metric04
-            Me.Swap.DeltaY = (gemFrom.Y - gemTo.Y) / Me.Swap.TotalFrames * Geometry2.Layout.Metric04
+            Me.Swap.DeltaX = (gemFrom.X - gemTo.X) / Me.Swap.TotalFrames * Geometry2.Layout.CellSize
+            Me.Swap.DeltaY = (gemFrom.Y - gemTo.Y) / Me.Swap.TotalFrames * Geometry2.Layout.CellSize
 
             Me.Swap.FromX = gemFrom.Weight
             Me.Swap.FromY = gemFrom.Rank
@@ -1085,14 +1085,14 @@ Stage2:
                     Dim particle As New Stats
                     ' The first two fields start at the cell's screen position plus up to one cell
                     ' of jitter.
-                    particle.FrameCount = gem.Score + Me.Rng.Next Mod Geometry2.Layout.Metric04
-                    particle.HitCount = gem.Tag + Me.Rng.Next Mod Geometry2.Layout.Metric04
-' The two values are redrawn until at least one exceeds 2·Metric04, out of a 0 to 3·Metric04
+                    particle.FrameCount = gem.Score + Me.Rng.Next Mod Geometry2.Layout.CellSize
+                    particle.HitCount = gem.Tag + Me.Rng.Next Mod Geometry2.Layout.CellSize
+' The two values are redrawn until at least one exceeds 2·CellSize, out of a 0 to 3·CellSize
 ' range. Each then gets a random sign, so no particle has both values small.
 Redo:
-                    particle.MissCount = Me.Rng.Next Mod (Geometry2.Layout.Metric04 * 3)
-                    particle.ErrorCount = Me.Rng.Next Mod (Geometry2.Layout.Metric04 * 3)
-                    If (particle.MissCount <= Geometry2.Layout.Metric04 * 2 AndAlso particle.ErrorCount <= Geometry2.Layout.Metric04 * 2) Then
+                    particle.MissCount = Me.Rng.Next Mod (Geometry2.Layout.CellSize * 3)
+                    particle.ErrorCount = Me.Rng.Next Mod (Geometry2.Layout.CellSize * 3)
+                    If (particle.MissCount <= Geometry2.Layout.CellSize * 2 AndAlso particle.ErrorCount <= Geometry2.Layout.CellSize * 2) Then
                         GoTo Redo
                     End If
                     If (Me.Rng.Next Mod 2 = 0) Then

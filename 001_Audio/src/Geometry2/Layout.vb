@@ -10,15 +10,15 @@ Module Layout
     Public Const ThirdRow As Integer = 2
 
     Public ReadOnly Metric01 As Integer
-    Public ReadOnly Metric02 As Integer
-    Public ReadOnly Metric03 As Integer
-    Public ReadOnly Metric04 As Integer
+    Public ReadOnly BoardLeft As Integer
+    Public ReadOnly BoardTop As Integer
+    Public ReadOnly CellSize As Integer
     Public ReadOnly Metric05 As Integer
     Public ReadOnly Metric06 As Integer
     Public ReadOnly Metric07 As Integer
     Public ReadOnly Metric08 As Integer
-    Public ReadOnly Metric09 As Integer
-    Public ReadOnly Metric10 As Integer
+    Public ReadOnly ScreenWidth As Integer
+    Public ReadOnly ScreenHeight As Integer
     Public ReadOnly Metric11 As Integer
     Public ReadOnly Metric12 As Integer
     Public ReadOnly Metric13 As Integer
@@ -62,11 +62,11 @@ Module Layout
     ''' (16, 120), and the table rows start at 160, 36 pixels apart.
     ''' </summary>
     Sub New()
-        Metric02 = 16
-        Metric03 = 120
-        Metric04 = 56
-        Metric09 = 480
-        Metric10 = 640
+        BoardLeft = 16
+        BoardTop = 120
+        CellSize = 56
+        ScreenWidth = 480
+        ScreenHeight = 640
         FirstRowTop = 160
         NumberColumnX = 60
         ClipLeft = 100
@@ -77,11 +77,10 @@ Module Layout
 
 
     ''' <summary>
-    ''' Doubles every figure because ThirdRow is 2, so changing ThirdRow also changes this scale.
-    ''' For example, (10, 20, 30, 40) becomes (20, 40, 60, 80).
+    ''' Doubles every figure: (10, 20, 30, 40) becomes (20, 40, 60, 80).
     ''' </summary>
     Private Function ScaleRect(ByVal x As Integer, ByVal y As Integer, ByVal width As Integer, ByVal height As Integer) As Rectangle
-        Return New Rectangle(x * Geometry2.Layout.ThirdRow, y * Geometry2.Layout.ThirdRow, width * Geometry2.Layout.ThirdRow, height * Geometry2.Layout.ThirdRow)
+        Return New Rectangle(x * 2, y * 2, width * 2, height * 2)
     End Function
 
 End Module

@@ -14,7 +14,7 @@ Friend Class GameScreen
         Color.HotPink, Color.Sienna, Color.Silver, Color.Gold, Color.Teal}
 
     Public Sub New()
-        ClientSize = New Size(Geometry2.Layout.Metric09, Geometry2.Layout.Metric10)
+        ClientSize = New Size(Geometry2.Layout.ScreenWidth, Geometry2.Layout.ScreenHeight)
         BackColor = Color.Black
         DoubleBuffered = True
         Game.TileValues = New Integer() {0, 1, 2, 3, 4, 5, 6}
@@ -105,11 +105,11 @@ Friend Class GameScreen
 
     Protected Overrides Sub OnMouseClick(ByVal e As MouseEventArgs)
         MyBase.OnMouseClick(e)
-        If Game.IsBusy() OrElse e.X < Geometry2.Layout.Metric02 OrElse e.Y < Geometry2.Layout.Metric03 Then
+        If Game.IsBusy() OrElse e.X < Geometry2.Layout.BoardLeft OrElse e.Y < Geometry2.Layout.BoardTop Then
             Return
         End If
-        Dim x As Integer = (e.X - Geometry2.Layout.Metric02) \ Geometry2.Layout.Metric04
-        Dim y As Integer = (e.Y - Geometry2.Layout.Metric03) \ Geometry2.Layout.Metric04
+        Dim x As Integer = (e.X - Geometry2.Layout.BoardLeft) \ Geometry2.Layout.CellSize
+        Dim y As Integer = (e.Y - Geometry2.Layout.BoardTop) \ Geometry2.Layout.CellSize
         If x <= 7 AndAlso y <= 7 Then
             Game.ClearFloatingTexts()
             Game.OnCellSelected(Game.Cells(x, y))
@@ -119,7 +119,7 @@ Friend Class GameScreen
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         MyBase.OnPaint(e)
-        Dim size As Integer = Geometry2.Layout.Metric04
+        Dim size As Integer = Geometry2.Layout.CellSize
         Dim wallPen As New Pen(Color.White, 5), selectedPen As New Pen(Color.White, 3)
         For Each gem As Grid.Cell In Game.GetAllCells()
             Dim bounds As New Rectangle(gem.Score + gem.Weight, gem.Tag + gem.Rank, size, size)
@@ -144,7 +144,7 @@ Friend Class GameScreen
             e.Graphics.DrawString(label.Text, Game.Fonts(0), label.Fill, label.Order, label.Left)
         Next
         e.Graphics.DrawString(ImageHelpers.ImageLoader.FormatWithSeparators(Game.TotalScore), Game.Fonts(0), Brushes.White, _
-            Geometry2.Layout.Metric02, Geometry2.Layout.Metric04)
+            Geometry2.Layout.BoardLeft, Geometry2.Layout.CellSize)
     End Sub
 
 End Class
