@@ -21,7 +21,7 @@ Public Class BoardTests
         Assert.Empty(game.FindMatchLines(3, New Span(0, 7), New Span(0, 7), True, False, -1))
 
         ' A Power 1 stopper joins the run; any other Power breaks it.
-        MakeStopper(run(2), 1).Cost = 0
+        MakeStopper(run(2), 1).Color = 0
         Assert.Equal(run, Assert.Single(game.FindMatchLines(3, New Span(0, 7), New Span(0, 7), True, True, -1)))
         run(2).Power = 0
         Assert.Empty(game.FindMatchLines(3, New Span(0, 7), New Span(0, 7), True, True, -1))
@@ -38,7 +38,7 @@ Public Class BoardTests
     Public Sub HintMovesFillGapsAndUseStoppers()
         Dim game As MatchBoard = NewBoard()
         PaintLine(game, 2, 5, 2, 0, 2)
-        game.Cells(3, 4).Cost = LineColor
+        game.Cells(3, 4).Color = LineColor
         Dim move As Geometry.Segment = Assert.Single(game.GetHintMoves())
         Assert.Equal(New Point(3, 4), move.Start)
         Assert.Equal(New Point(3, 5), move.End)
@@ -92,10 +92,10 @@ Public Class BoardTests
         Dim detonator As Grid.Cell = MakeStopper(game.Cells(6, 6), 0)
         game.OnCellSelected(detonator)
         game.OnCellSelected(game.Cells(6, 7))
-        Dim colour As Integer = game.Cells(6, 7).Cost
+        Dim colour As Integer = game.Cells(6, 7).Color
         Assert.True(game.Spreading.IsActive)
         Assert.Same(detonator, game.Spreading.Outlines(0).Start)
-        Assert.Equal(game.GetAllCells().FindAll(Function(c) c.Cost = colour AndAlso c.Kind = CellKind.Empty), game.Spreading.Visited)
+        Assert.Equal(game.GetAllCells().FindAll(Function(c) c.Color = colour AndAlso c.Kind = CellKind.Empty), game.Spreading.Visited)
     End Sub
 
     <Fact>
@@ -160,7 +160,7 @@ Public Class BoardTests
         Dim game As MatchBoard = NewBoard()
         Dim three As List(Of Grid.Cell) = PaintLine(game, 0, 0, 1, 0, 3)
         game.MarkSpecialTile(three)
-        Assert.True(three.TrueForAll(Function(c) c.Kind = CellKind.Empty AndAlso c.Cost = LineColor))
+        Assert.True(three.TrueForAll(Function(c) c.Kind = CellKind.Empty AndAlso c.Color = LineColor))
 
         Dim kinds As New List(Of CellKind)
         Dim powers As New List(Of Integer)
@@ -168,11 +168,11 @@ Public Class BoardTests
             ' A four of colour 0, one of the board's own colours, so a Wall must be given another.
             Repaint(game)
             Dim four As List(Of Grid.Cell) = PaintLine(game, 0, 0, 1, 0, 4)
-            four.ForEach(Sub(c) c.Cost = 0)
+            four.ForEach(Sub(c) c.Color = 0)
             game.MarkSpecialTile(four)
             Dim special As Grid.Cell = Assert.Single(four.FindAll(Function(c) c.Kind <> CellKind.Empty))
             kinds.Add(special.Kind)
-            Assert.True(special.Kind = CellKind.Exit OrElse special.Cost <> 0)
+            Assert.True(special.Kind = CellKind.Exit OrElse special.Color <> 0)
 
             Repaint(game)
             Dim five As List(Of Grid.Cell) = PaintLine(game, 0, 0, 0, 1, 5)

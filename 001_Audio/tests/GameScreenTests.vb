@@ -7,9 +7,9 @@ Public Class GameScreenTests
             Dim game As Board.MatchBoard = screen.Game
             Repaint(game)
             PaintLine(game, 1, 2, 1, 0, 2)
-            game.Cells(3, 3).Cost = LineColor
+            game.Cells(3, 3).Color = LineColor
             Dim above As Grid.Cell = MakeStopper(game.Cells(1, 1), 4)
-            Dim aboveCost As Integer = above.Cost
+            Dim aboveCost As Integer = above.Color
             game.OnCellSelected(game.Cells(3, 3))
             game.OnCellSelected(game.Cells(3, 2))
             ' The swap, the clear, then the removal and refill.
@@ -18,7 +18,7 @@ Public Class GameScreenTests
             Next
             Assert.Equal(game.GetLinePoints(LineColor, 3), game.TotalScore)
             ' The stopper above the line fell into it with its contents.
-            Assert.Equal(aboveCost, game.Cells(1, 2).Cost)
+            Assert.Equal(aboveCost, game.Cells(1, 2).Color)
             Assert.Equal(4, game.Cells(1, 2).Power)
             Assert.Equal(CellKinds.CellKind.Empty, above.Kind)
             Assert.True(game.GetAllCells().TrueForAll(Function(c) c.IsFlagged))
@@ -35,8 +35,8 @@ Public Class GameScreenTests
             game.OnCellSelected(game.Cells(0, 0))
             game.OnCellSelected(game.Cells(1, 0))
             screen.StepBoard()
-            Assert.Equal(0, game.Cells(0, 0).Cost)
-            Assert.Equal(1, game.Cells(1, 0).Cost)
+            Assert.Equal(0, game.Cells(0, 0).Color)
+            Assert.Equal(1, game.Cells(1, 0).Color)
             Assert.False(game.IsBusy())
         End Using
     End Sub

@@ -24,7 +24,7 @@ Module TestBoards
         For Each gem As Grid.Cell In game.GetAllCells()
             gem.Kind = CellKinds.CellKind.Empty
             gem.Power = 0
-            gem.Cost = (gem.X + 3 * gem.Y) Mod 7
+            gem.Color = (gem.X + 3 * gem.Y) Mod 7
             gem.IsFlagged = True
         Next
     End Sub
@@ -34,7 +34,7 @@ Module TestBoards
         Dim line As New List(Of Grid.Cell)
         For i As Integer = 0 To count - 1
             line.Add(game.Cells(x + i * dx, y + i * dy))
-            line(i).Cost = LineColor
+            line(i).Color = LineColor
         Next
         Return line
     End Function

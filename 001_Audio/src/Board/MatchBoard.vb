@@ -12,7 +12,7 @@ Namespace Board
 #Region "Constants"
         Public Const MinMatch As Integer = 3
         ''' <summary>
-        ''' Must stay outside the 0..10 colour range used as Cost, so it never equals a real gem and
+        ''' Must stay outside the 0..10 colour range used as Color, so it never equals a real gem and
         ''' never reaches GetLinePoints.
         ''' </summary>
         Public Const WildcardValue As Integer = 100
@@ -107,7 +107,7 @@ Namespace Board
 #End Region
 #Region "Setup tasks"
         ''' <summary>
-        ''' Clears every effect so IsBusy returns False, but leaves Cost and Kind for FillBoard to
+        ''' Clears every effect so IsBusy returns False, but leaves Color and Kind for FillBoard to
         ''' set. TotalScore is kept.
         ''' </summary>
         Public Sub ResetBoard()
@@ -132,10 +132,9 @@ Namespace Board
                 For x As Integer = 0 To 7
                     Me.Cells(x, y).X = x
                     Me.Cells(x, y).Y = y
-                    ' Score and Tag hold the cell's screen x and y, so column 3 sits at BoardLeft +
-                    ' 3·CellSize.
-                    Me.Cells(x, y).Score = Geometry2.Layout.BoardLeft + x * Geometry2.Layout.CellSize
-                    Me.Cells(x, y).Tag = Geometry2.Layout.BoardTop + y * Geometry2.Layout.CellSize
+                    ' Column 3 sits at BoardLeft + 3·CellSize.
+                    Me.Cells(x, y).ScreenX = Geometry2.Layout.BoardLeft + x * Geometry2.Layout.CellSize
+                    Me.Cells(x, y).ScreenY = Geometry2.Layout.BoardTop + y * Geometry2.Layout.CellSize
                 Next
             Next
 
@@ -144,10 +143,10 @@ Namespace Board
                     ' Gems
                     Me.InitialCells(x, y).X = x
                     Me.InitialCells(x, y).Y = y
-                    Me.InitialCells(x, y).Score = Geometry2.Layout.BoardLeft + x * Geometry2.Layout.CellSize
-                    Me.InitialCells(x, y).Tag = Geometry2.Layout.BoardTop + y * Geometry2.Layout.CellSize
-                    Me.InitialCells(x, y).Weight = 0
-                    Me.InitialCells(x, y).Rank = 0
+                    Me.InitialCells(x, y).ScreenX = Geometry2.Layout.BoardLeft + x * Geometry2.Layout.CellSize
+                    Me.InitialCells(x, y).ScreenY = Geometry2.Layout.BoardTop + y * Geometry2.Layout.CellSize
+                    Me.InitialCells(x, y).OffsetX = 0
+                    Me.InitialCells(x, y).OffsetY = 0
                     Me.InitialCells(x, y).Ratio = 1.0
                     Me.InitialCells(x, y).IsFlagged = False
                 Next
@@ -206,9 +205,9 @@ Namespace Board
                     For x = 0 To 7
                         ' Empty also clears any special tiles left from a previous board.
                         Me.Cells(x, y).Kind = CellKind.Empty
-                        Me.Cells(x, y).Cost = Me.RandomTileValue
-                        Me.Cells(x, y).Weight = 0
-                        Me.Cells(x, y).Rank = 0
+                        Me.Cells(x, y).Color = Me.RandomTileValue
+                        Me.Cells(x, y).OffsetX = 0
+                        Me.Cells(x, y).OffsetY = 0
                         Me.Cells(x, y).IsFlagged = True
                         Me.Cells(x, y).Ratio = 1.0
                     Next
@@ -221,7 +220,7 @@ Namespace Board
                         If (found.Count > 0) Then
 
                             For i = 0 To found.Count - 1
-                                found(i).Cost = Me.RandomTileValue
+                                found(i).Color = Me.RandomTileValue
                             Next
                             ' Continue Do restarts the inner Do, so after each reroll the scan
                             ' starts again from length 5 over the whole board.
@@ -231,7 +230,7 @@ Namespace Board
                         If (found.Count > 0) Then
 
                             For i = 0 To found.Count - 1
-                                found(i).Cost = Me.RandomTileValue
+                                found(i).Color = Me.RandomTileValue
                             Next
                             Continue Do
                         End If
@@ -293,13 +292,13 @@ Namespace Board
             label.BorderWidth = CInt(size.Height)
             If (gem Is Nothing) Then
                 ' Order is the horizontal position and Left the vertical one, built from the same
-                ' metrics as Cell.Score and Cell.Tag. Each gets up to one cell of jitter either
+                ' metrics as Cell.ScreenX and Cell.ScreenY. Each gets up to one cell of jitter either
                 ' way, and Order is then shifted by half the text width to centre it.
                 label.Order = Geometry2.Layout.ScreenWidth \ 2 + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize - label.Padding \ 2
                 label.Left = Geometry2.Layout.ScreenHeight \ 2 + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize
             Else
-                label.Order = gem.Score + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize - label.Padding \ 2
-                label.Left = gem.Tag + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize
+                label.Order = gem.ScreenX + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize - label.Padding \ 2
+                label.Left = gem.ScreenY + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize
             End If
 
             ' A position too close to the top or left is moved two cells in, not one. The far
@@ -335,7 +334,7 @@ Namespace Board
         End Function
 
         ''' <summary>
-        ''' Scans Cells for runs of equal Cost and returns each run of at least minLineWidth cells.
+        ''' Scans Cells for runs of equal Color and returns each run of at least minLineWidth cells.
         ''' With searchWithinRow the inner index is x, so runs are horizontal; otherwise they are
         ''' vertical. Exit cells with Power 1 join any run, and other Exit cells break it. A
         ''' stopAfterLinesFound of zero or less means no limit.
@@ -371,14 +370,14 @@ Namespace Board
                         For i = 0 To line.Count - 1
                             lineCell = line(i)
                             If (lineCell.Kind <> CellKind.Exit) Then
-                                lineColor = lineCell.Cost
+                                lineColor = lineCell.Color
                                 Exit For
                             End If
                         Next
                     End If
 
                     If (line.Count > 0) Then
-                        If (current.Cost = lineColor AndAlso current.Kind <> CellKind.Exit) OrElse (current.Kind = CellKind.Exit AndAlso current.Power = 1) Then
+                        If (current.Color = lineColor AndAlso current.Kind <> CellKind.Exit) OrElse (current.Kind = CellKind.Exit AndAlso current.Power = 1) Then
                             ' Normal gem that matches the color, or a gem stopper
                             line.Add(current)
                             If (row.Distance > 1 OrElse inner = row.EndPos) Then
@@ -566,9 +565,9 @@ doChecks:
                 ' When both cells are Power 1 stoppers the colour stays WildcardValue, and
                 ' IsMatchingCell then accepts any cell on the board.
                 If (first.Kind <> CellKind.Exit) Then
-                    lineColor = first.Cost
+                    lineColor = first.Color
                 ElseIf (second.Kind <> CellKind.Exit) Then
-                    lineColor = second.Cost
+                    lineColor = second.Color
                 End If
 
 
@@ -652,9 +651,9 @@ doChecks:
                 ' get the color
                 lineColor = WildcardValue
                 If (first.Kind <> CellKind.Exit) Then
-                    lineColor = first.Cost
+                    lineColor = first.Color
                 ElseIf (second.Kind <> CellKind.Exit) Then
-                    lineColor = second.Cost
+                    lineColor = second.Color
                 End If
 
 
@@ -779,7 +778,7 @@ doChecks:
             Dim tile As Cell
             For i = 0 To gemLine.Count - 1
                 If (gemLine(i).Kind <> CellKind.Exit) Then
-                    lineColor = gemLine(i).Cost
+                    lineColor = gemLine(i).Color
                     Exit For
                 End If
             Next
@@ -826,13 +825,13 @@ doChecks:
                 Return 0
             End If
 
-            Return Me.GetLinePoints(gem.Cost, 1)
+            Return Me.GetLinePoints(gem.Color, 1)
         End Function
 
 #End Region
 #Region "Necklace"
         ''' <summary>
-        ''' color indexes one of the 11 rows, so Cost values must lie in 0..10. Length is clamped to
+        ''' color indexes one of the 11 rows, so Color values must lie in 0..10. Length is clamped to
         ''' 3..5: color 1 with length 4 gives 50, and a seven-cell line scores as five.
         ''' </summary>
         Public Function GetLinePoints(ByVal color As Integer, ByVal lineLength As Integer) As Integer
@@ -932,10 +931,10 @@ doChecks:
             Me.Swap.DeltaX = (gemFrom.X - gemTo.X) / Me.Swap.TotalFrames * Geometry2.Layout.CellSize
             Me.Swap.DeltaY = (gemFrom.Y - gemTo.Y) / Me.Swap.TotalFrames * Geometry2.Layout.CellSize
 
-            Me.Swap.FromX = gemFrom.Weight
-            Me.Swap.FromY = gemFrom.Rank
-            Me.Swap.ToX = gemTo.Weight
-            Me.Swap.ToY = gemTo.Rank
+            Me.Swap.FromX = gemFrom.OffsetX
+            Me.Swap.FromY = gemFrom.OffsetY
+            Me.Swap.ToX = gemTo.OffsetX
+            Me.Swap.ToY = gemTo.OffsetY
             Me.Swap.IsReverse = canReverse
 
         End Sub
@@ -1051,7 +1050,7 @@ Stage2:
             Dim lineColor As Integer = -1
             For k = 0 To gemLine.Count - 1
                 If (gemLine(k).Kind <> CellKind.Exit) Then
-                    lineColor = gemLine(k).Cost
+                    lineColor = gemLine(k).Color
                     Exit For
                 End If
             Next
@@ -1080,13 +1079,13 @@ Stage2:
                     Me.Clearing.KindCounts(gem.Power) += 1
                 End If
                 gem.Kind = CellKind.Empty
-                gem.Depth = gem.Cost
+                gem.Depth = gem.Color
                 For k = 0 To 1
                     Dim particle As New Stats
                     ' The first two fields start at the cell's screen position plus up to one cell
                     ' of jitter.
-                    particle.FrameCount = gem.Score + Me.Rng.Next Mod Geometry2.Layout.CellSize
-                    particle.HitCount = gem.Tag + Me.Rng.Next Mod Geometry2.Layout.CellSize
+                    particle.FrameCount = gem.ScreenX + Me.Rng.Next Mod Geometry2.Layout.CellSize
+                    particle.HitCount = gem.ScreenY + Me.Rng.Next Mod Geometry2.Layout.CellSize
 ' The two values are redrawn until at least one exceeds 2·CellSize, out of a 0 to 3·CellSize
 ' range. Each then gets a random sign, so no particle has both values small.
 Redo:
@@ -1121,11 +1120,11 @@ Redo:
             Me.Spreading.Outlines.Clear()
             Me.Spreading.Source = Nothing
 
-            Me.Spreading.TargetType = gemRightClicked.Cost
+            Me.Spreading.TargetType = gemRightClicked.Color
             Me.Spreading.Origin = gemRightClicked
             Me.Spreading.Step = 0
             Me.Spreading.Progress = 0
-            gemDetonator.Depth = gemRightClicked.Cost
+            gemDetonator.Depth = gemRightClicked.Color
             Dim outline As New Shapes.ShapeOutline
             outline.Start = gemDetonator
             Me.Spreading.Outlines.Add(outline)
@@ -1133,11 +1132,11 @@ Redo:
             For y As Integer = 0 To 7
                 For x As Integer = 0 To 7
                     tile = Me.Cells(x, y)
-                    tile.Depth = gemRightClicked.Cost
+                    tile.Depth = gemRightClicked.Color
 
                     ' Visited gets every plain gem of the target colour plus the clicked cell
                     ' itself, even when that cell is special.
-                    If ((tile.Cost = Me.Spreading.TargetType AndAlso tile.Kind = CellKind.Empty) OrElse tile Is gemRightClicked) Then
+                    If ((tile.Color = Me.Spreading.TargetType AndAlso tile.Kind = CellKind.Empty) OrElse tile Is gemRightClicked) Then
                         Me.Spreading.Visited.Add(tile)
                     End If
                 Next
@@ -1163,7 +1162,7 @@ Redo:
             ' The clicked stopper turns into a plain random gem at once, before the animation
             ' runs.
             gem.Kind = CellKind.Empty
-            gem.Cost = Me.RandomTileValue
+            gem.Color = Me.RandomTileValue
         End Sub
 #End Region
 #Region "Ride-in"
@@ -1176,7 +1175,7 @@ Redo:
             ' Delay ranges from 16 to 23.
             Me.Freezing.Delay = 16 + Me.Rng.Next Mod 8
             gem.Kind = CellKind.Empty
-            gem.Cost = Me.RandomTileValue
+            gem.Color = Me.RandomTileValue
             Audio.SoundPlayer.PlaySound(SoundSlot21, Channel0)
         End Sub
 #End Region
@@ -1218,7 +1217,7 @@ Redo:
             If (gem.Kind = CellKind.Exit) Then
                 Return (gem.Power = 1)
             End If
-            Return (color = gem.Cost)
+            Return (color = gem.Color)
         End Function
 
 
@@ -1243,12 +1242,12 @@ Redo:
             If (makeBomb) Then
                 ' Morph into bomb
                 tile.Kind = CellKind.Wall
-                Dim oldCost As Integer = tile.Cost
+                Dim oldCost As Integer = tile.Color
                 ' Needs at least two distinct TileValues, or this loop never ends.
                 Do
                     ' Make sure the bomb gets a different color
-                    tile.Cost = Me.RandomTileValue
-                Loop While (tile.Cost = oldCost)
+                    tile.Color = Me.RandomTileValue
+                Loop While (tile.Color = oldCost)
                 Audio.SoundPlayer.PlaySound(SoundSlot9, Channel0)
             Else
                 ' Morph into stopper 

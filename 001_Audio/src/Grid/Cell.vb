@@ -8,12 +8,12 @@ Public Class Cell
     Public X As Integer                                 ' X coordinate of the node/square
     Public Y As Integer                                 ' Y coordinate of the node/square
     Public Kind As CellKinds.CellKind
-    Public Cost As Integer
+    Public Color As Integer
     Public Depth As Integer
-    Public Weight As Integer
-    Public Rank As Integer
-    Public Score As Integer
-    Public Tag As Integer
+    Public OffsetX As Integer
+    Public OffsetY As Integer
+    Public ScreenX As Integer
+    Public ScreenY As Integer
     Public Slot As Integer
     Public Level As Integer
     Public IsFlagged As Boolean
@@ -51,12 +51,12 @@ Public Class Cell
     ' This sub swaps the contents of the current node with the one passed
     '
     Public Sub SwapWith(ByRef pn_other As Cell)
-        ' X, Y, Depth, Score and Tag are never passed to Swap, so they stay with this cell. Only
-        ' its contents move to the other cell.
+        ' X, Y, Depth, ScreenX and ScreenY are never passed to Swap, so they stay with this cell.
+        ' Only its contents move to the other cell.
         ImageLoader.Swap(Of CellKinds.CellKind)(Kind, pn_other.Kind)
-        ImageLoader.Swap(Of Integer)(Cost, pn_other.Cost)
-        ImageLoader.Swap(Of Integer)(Weight, pn_other.Weight)
-        ImageLoader.Swap(Of Integer)(Rank, pn_other.Rank)
+        ImageLoader.Swap(Of Integer)(Color, pn_other.Color)
+        ImageLoader.Swap(Of Integer)(OffsetX, pn_other.OffsetX)
+        ImageLoader.Swap(Of Integer)(OffsetY, pn_other.OffsetY)
         ImageLoader.Swap(Of Integer)(Slot, pn_other.Slot)
         ImageLoader.Swap(Of Integer)(Level, pn_other.Level)
         ImageLoader.Swap(Of Boolean)(IsFlagged, pn_other.IsFlagged)

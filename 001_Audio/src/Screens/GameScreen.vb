@@ -9,7 +9,7 @@ Friend Class GameScreen
     Public Game As New Board.MatchBoard
     Public WithEvents ScoreList As New Global.Controls.RowListControl
     Public WithEvents StepTimer As New Timer
-    ' One colour per Cost, 0 to 10.
+    ' One colour per gem Color, 0 to 10.
     Public TileColors() As Color = {Color.Red, Color.Orange, Color.Yellow, Color.LimeGreen, Color.DeepSkyBlue, Color.MediumPurple, _
         Color.HotPink, Color.Sienna, Color.Silver, Color.Gold, Color.Teal}
 
@@ -94,7 +94,7 @@ Friend Class GameScreen
                     Else
                         gem.Kind = CellKinds.CellKind.Empty
                         gem.Power = 0
-                        gem.Cost = Game.RandomTileValue
+                        gem.Color = Game.RandomTileValue
                         gem.Ratio = 1.0
                         gem.IsFlagged = True
                     End If
@@ -122,8 +122,8 @@ Friend Class GameScreen
         Dim size As Integer = Geometry2.Layout.CellSize
         Dim wallPen As New Pen(Color.White, 5), selectedPen As New Pen(Color.White, 3)
         For Each gem As Grid.Cell In Game.GetAllCells()
-            Dim bounds As New Rectangle(gem.Score + gem.Weight, gem.Tag + gem.Rank, size, size)
-            Dim fill As New SolidBrush(TileColors(gem.Cost))
+            Dim bounds As New Rectangle(gem.ScreenX + gem.OffsetX, gem.ScreenY + gem.OffsetY, size, size)
+            Dim fill As New SolidBrush(TileColors(gem.Color))
             e.Graphics.FillRectangle(fill, Rectangle.Inflate(bounds, -2, -2))
             If gem.Kind = CellKinds.CellKind.Wall Then
                 ' A Wall wears a thick white frame.
