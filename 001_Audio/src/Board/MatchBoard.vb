@@ -288,32 +288,32 @@ Namespace Board
             ' Canvas must be set before the first score, since every AddScore measures its text
             ' here.
             Dim size As SizeF = Me.Canvas.MeasureString(text, Me.Fonts(0))
-            label.Padding = CInt(size.Width)
-            label.BorderWidth = CInt(size.Height)
+            label.Width = CInt(size.Width)
+            label.Height = CInt(size.Height)
             If (gem Is Nothing) Then
-                ' Order is the horizontal position and Left the vertical one, built from the same
-                ' metrics as Cell.ScreenX and Cell.ScreenY. Each gets up to one cell of jitter either
-                ' way, and Order is then shifted by half the text width to centre it.
-                label.Order = Geometry2.Layout.ScreenWidth \ 2 + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize - label.Padding \ 2
-                label.Left = Geometry2.Layout.ScreenHeight \ 2 + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize
+                ' X and Y are built from the same metrics as Cell.ScreenX and Cell.ScreenY. Each
+                ' gets up to one cell of jitter either way, and X is then shifted by half the text
+                ' width to centre it.
+                label.X = Geometry2.Layout.ScreenWidth \ 2 + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize - label.Width \ 2
+                label.Y = Geometry2.Layout.ScreenHeight \ 2 + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize
             Else
-                label.Order = gem.ScreenX + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize - label.Padding \ 2
-                label.Left = gem.ScreenY + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize
+                label.X = gem.ScreenX + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize - label.Width \ 2
+                label.Y = gem.ScreenY + Me.Rng.Next Mod (Geometry2.Layout.CellSize * 2) - Geometry2.Layout.CellSize
             End If
 
             ' A position too close to the top or left is moved two cells in, not one. The far
             ' limits keep the text inside ScreenWidth and the eight rows.
-            If (label.Order < Geometry2.Layout.CellSize) Then
-                label.Order = Geometry2.Layout.CellSize * 2
+            If (label.X < Geometry2.Layout.CellSize) Then
+                label.X = Geometry2.Layout.CellSize * 2
             End If
-            If (label.Order > Geometry2.Layout.ScreenWidth - Geometry2.Layout.CellSize * 2) Then
-                label.Order = Geometry2.Layout.ScreenWidth - Geometry2.Layout.CellSize * 2
+            If (label.X > Geometry2.Layout.ScreenWidth - Geometry2.Layout.CellSize * 2) Then
+                label.X = Geometry2.Layout.ScreenWidth - Geometry2.Layout.CellSize * 2
             End If
-            If (label.Left < Geometry2.Layout.CellSize) Then
-                label.Left = Geometry2.Layout.CellSize * 2
+            If (label.Y < Geometry2.Layout.CellSize) Then
+                label.Y = Geometry2.Layout.CellSize * 2
             End If
-            If (label.Left + label.BorderWidth > Geometry2.Layout.BoardTop + 8 * Geometry2.Layout.CellSize) Then
-                label.Left = Geometry2.Layout.BoardTop + 8 * Geometry2.Layout.CellSize - label.BorderWidth
+            If (label.Y + label.Height > Geometry2.Layout.BoardTop + 8 * Geometry2.Layout.CellSize) Then
+                label.Y = Geometry2.Layout.BoardTop + 8 * Geometry2.Layout.CellSize - label.Height
             End If
             Me.FloatingTexts.Add(label)
         End Sub
@@ -1084,21 +1084,21 @@ Stage2:
                     Dim particle As New Stats
                     ' The first two fields start at the cell's screen position plus up to one cell
                     ' of jitter.
-                    particle.FrameCount = gem.ScreenX + Me.Rng.Next Mod Geometry2.Layout.CellSize
-                    particle.HitCount = gem.ScreenY + Me.Rng.Next Mod Geometry2.Layout.CellSize
+                    particle.X = gem.ScreenX + Me.Rng.Next Mod Geometry2.Layout.CellSize
+                    particle.Y = gem.ScreenY + Me.Rng.Next Mod Geometry2.Layout.CellSize
 ' The two values are redrawn until at least one exceeds 2·CellSize, out of a 0 to 3·CellSize
 ' range. Each then gets a random sign, so no particle has both values small.
 Redo:
-                    particle.MissCount = Me.Rng.Next Mod (Geometry2.Layout.CellSize * 3)
-                    particle.ErrorCount = Me.Rng.Next Mod (Geometry2.Layout.CellSize * 3)
-                    If (particle.MissCount <= Geometry2.Layout.CellSize * 2 AndAlso particle.ErrorCount <= Geometry2.Layout.CellSize * 2) Then
+                    particle.DeltaX = Me.Rng.Next Mod (Geometry2.Layout.CellSize * 3)
+                    particle.DeltaY = Me.Rng.Next Mod (Geometry2.Layout.CellSize * 3)
+                    If (particle.DeltaX <= Geometry2.Layout.CellSize * 2 AndAlso particle.DeltaY <= Geometry2.Layout.CellSize * 2) Then
                         GoTo Redo
                     End If
                     If (Me.Rng.Next Mod 2 = 0) Then
-                        particle.MissCount = (0 - particle.MissCount)
+                        particle.DeltaX = -particle.DeltaX
                     End If
                     If (Me.Rng.Next Mod 2 = 0) Then
-                        particle.ErrorCount = (0 - particle.ErrorCount)
+                        particle.DeltaY = -particle.DeltaY
                     End If
                     Me.Clearing.Particles.Add(particle)
                 Next

@@ -1,12 +1,12 @@
 Namespace Counters
 
 ''' <summary>
-''' Plain counters that start at zero; nothing in this class ever changes them.
+''' One particle of a blast: its place on screen and how far it flies, all zero until set.
 ''' </summary>
 Public Class Stats
-    Public FrameCount As Integer
-    Public HitCount As Integer
-    Public MissCount As Integer
-    Public ErrorCount As Integer
+    Public X As Integer
+    Public Y As Integer
+    Public DeltaX As Integer
+    Public DeltaY As Integer
 End Class
 End Namespace

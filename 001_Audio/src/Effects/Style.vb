@@ -1,8 +1,8 @@
 Namespace Effects
 
 ''' <summary>
-''' One floating text: Order and Left are its screen x and y, Padding and BorderWidth the
-''' measured width and height of Text.
+''' One floating text: X and Y are its place on screen, Width and Height the measured size of
+''' Text.
 ''' </summary>
 Public Class Style
     Public Text As String
@@ -10,9 +10,9 @@ Public Class Style
     Public ScaleY As Double
     Public Fill As Brush
     Public Top As Integer
-    Public Padding As Integer
-    Public BorderWidth As Integer
-    Public Order As Integer
-    Public Left As Integer
+    Public Width As Integer
+    Public Height As Integer
+    Public X As Integer
+    Public Y As Integer
 End Class
 End Namespace

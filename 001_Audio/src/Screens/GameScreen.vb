@@ -141,7 +141,7 @@ Friend Class GameScreen
         wallPen.Dispose()
         selectedPen.Dispose()
         For Each label As Effects.Style In Game.FloatingTexts
-            e.Graphics.DrawString(label.Text, Game.Fonts(0), label.Fill, label.Order, label.Left)
+            e.Graphics.DrawString(label.Text, Game.Fonts(0), label.Fill, label.X, label.Y)
         Next
         e.Graphics.DrawString(ImageHelpers.ImageLoader.FormatWithSeparators(Game.TotalScore), Game.Fonts(0), Brushes.White, _
             Geometry2.Layout.BoardLeft, Geometry2.Layout.CellSize)
