@@ -30,9 +30,9 @@ Public Class RowListControl
             e.Graphics.SetClip(rect)
             e.Graphics.DrawString(PageStore.RecentPages.GetPageName(index), font, brush, rect.Left, rect.Top)
             e.Graphics.Clip = savedClip
-            Dim save$ = ImageHelpers.ImageLoader.FormatWithSeparators(PageStore.RecentPages.GetPageScore(index))
+            Dim scoreText$ = ImageHelpers.ImageLoader.FormatWithSeparators(PageStore.RecentPages.GetPageScore(index))
 
-            e.Graphics.DrawString(save$, font, brush, Geometry2.Layout.ValueColumnX, rowTop)
+            e.Graphics.DrawString(scoreText$, font, brush, Geometry2.Layout.ValueColumnX, rowTop)
             ' Row n is drawn at FirstRowTop + n * RowHeight.
             rowTop += Geometry2.Layout.RowHeight
         Next

@@ -30,8 +30,7 @@ Public Class Cell
     ' This function returns the position of the node in Point format
     ' 
     Public Function ToPoint() As Point
-        Dim ptLocation As New Point(X, Y)
-        Return ptLocation
+        Return New Point(X, Y)
     End Function
 
 
