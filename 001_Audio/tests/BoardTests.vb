@@ -132,13 +132,13 @@ Public Class BoardTests
     End Sub
 
     <Fact>
-    Public Sub LineWithWallBlastsTheWallsNeighbourhoods()
+    Public Sub LineWithBombBlastsTheBombsNeighbourhoods()
         Dim game As MatchBoard = NewBoard()
         Dim line As List(Of Grid.Cell) = PaintLine(game, 2, 3, 1, 0, 3)
-        line(1).Kind = CellKind.Wall
-        ' A chain of walls: (5,4) lies in the blast around the line and reaches (6,5).
-        game.Cells(5, 4).Kind = CellKind.Wall
-        game.Cells(6, 5).Kind = CellKind.Wall
+        line(1).Kind = CellKind.Bomb
+        ' A chain of bombs: (5,4) lies in the blast around the line and reaches (6,5).
+        game.Cells(5, 4).Kind = CellKind.Bomb
+        game.Cells(6, 5).Kind = CellKind.Bomb
         Assert.True(game.TryClearMatch())
 
         Dim area As List(Of Grid.Cell) = game.Clearing.Affected
@@ -165,25 +165,25 @@ Public Class BoardTests
         Dim kinds As New List(Of CellKind)
         Dim powers As New List(Of Integer)
         For i As Integer = 1 To 100
-            ' A four of colour 0, one of the board's own colours, so a Wall must be given another.
+            ' A four of colour 0, one of the board's own colours, so a Bomb must be given another.
             Repaint(game)
             Dim four As List(Of Grid.Cell) = PaintLine(game, 0, 0, 1, 0, 4)
             four.ForEach(Sub(c) c.Color = 0)
             game.MarkSpecialTile(four)
             Dim special As Grid.Cell = Assert.Single(four.FindAll(Function(c) c.Kind <> CellKind.Empty))
             kinds.Add(special.Kind)
-            Assert.True(special.Kind = CellKind.Exit OrElse special.Color <> 0)
+            Assert.True(special.Kind = CellKind.Stopper OrElse special.Color <> 0)
 
             Repaint(game)
             Dim five As List(Of Grid.Cell) = PaintLine(game, 0, 0, 0, 1, 5)
             game.MarkSpecialTile(five)
             special = Assert.Single(five.FindAll(Function(c) c.Kind <> CellKind.Empty))
-            Assert.Equal(CellKind.Exit, special.Kind)
+            Assert.Equal(CellKind.Stopper, special.Kind)
             Assert.InRange(special.Power, 0, 5)
             powers.Add(special.Power)
         Next
-        Assert.Contains(CellKind.Wall, kinds)
-        Assert.Contains(CellKind.Exit, kinds)
+        Assert.Contains(CellKind.Bomb, kinds)
+        Assert.Contains(CellKind.Stopper, kinds)
         Assert.Equal(6, powers.Distinct().Count())
     End Sub
 

@@ -40,7 +40,7 @@ Module TestBoards
     End Function
 
     Function MakeStopper(ByVal gem As Grid.Cell, ByVal power As Integer) As Grid.Cell
-        gem.Kind = CellKinds.CellKind.Exit
+        gem.Kind = CellKinds.CellKind.Stopper
         gem.Power = power
         Return gem
     End Function

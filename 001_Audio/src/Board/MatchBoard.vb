@@ -336,7 +336,7 @@ Namespace Board
         ''' <summary>
         ''' Scans Cells for runs of equal Color and returns each run of at least minLineWidth cells.
         ''' With searchWithinRow the inner index is x, so runs are horizontal; otherwise they are
-        ''' vertical. Exit cells with Power 1 join any run, and other Exit cells break it. A
+        ''' vertical. Stoppers with Power 1 join any run, and other Stoppers break it. A
         ''' stopAfterLinesFound of zero or less means no limit.
         ''' </summary>
         Public Function FindMatchLines(ByVal minLineWidth As Integer, ByVal col As Span, ByVal row As Span, ByVal resetPerColumn As Boolean, ByVal searchWithinRow As Boolean, ByVal stopAfterLinesFound As Integer) As List(Of List(Of Cell))
@@ -369,7 +369,7 @@ Namespace Board
                     If (lineColor < 0) Then
                         For i = 0 To line.Count - 1
                             lineCell = line(i)
-                            If (lineCell.Kind <> CellKind.Exit) Then
+                            If (lineCell.Kind <> CellKind.Stopper) Then
                                 lineColor = lineCell.Color
                                 Exit For
                             End If
@@ -377,7 +377,7 @@ Namespace Board
                     End If
 
                     If (line.Count > 0) Then
-                        If (current.Color = lineColor AndAlso current.Kind <> CellKind.Exit) OrElse (current.Kind = CellKind.Exit AndAlso current.Power = 1) Then
+                        If (current.Color = lineColor AndAlso current.Kind <> CellKind.Stopper) OrElse (current.Kind = CellKind.Stopper AndAlso current.Power = 1) Then
                             ' Normal gem that matches the color, or a gem stopper
                             line.Add(current)
                             If (row.Distance > 1 OrElse inner = row.EndPos) Then
@@ -415,7 +415,7 @@ doChecks:
                             ' start the next line. When every cell is one, j ends at -1 and
                             ' nothing is removed.
                             For j = line.Count - 1 To 0 Step -1
-                                If (line(j).Kind <> CellKind.Exit OrElse line(j).Power <> 1) Then
+                                If (line(j).Kind <> CellKind.Stopper OrElse line(j).Power <> 1) Then
                                     Exit For
                                 End If
                             Next
@@ -451,7 +451,7 @@ doChecks:
 
             Dim previousSelectedGem As Cell = Me.SelectedCell
 
-            If (gem.Kind = CellKind.Exit) Then
+            If (gem.Kind = CellKind.Stopper) Then
                 ' Gem stoppers cancel any current selection
                 If (gem.Power = 2) Then
                     Audio.SoundPlayer.PlaySound(SoundSlot12, Channel0)
@@ -482,14 +482,14 @@ doChecks:
                 Me.SelectedCell = Nothing
                 ' The spread only fires when the Power 0 stopper was picked first and the second
                 ' cell is not a stopper. A Power 0 stopper picked second is swapped like a gem.
-                If (previousSelectedGem.Kind = CellKind.Exit AndAlso previousSelectedGem.Power = 0) Then
+                If (previousSelectedGem.Kind = CellKind.Stopper AndAlso previousSelectedGem.Power = 0) Then
 
                     ' Detonator -
-                    If (gem.Kind <> CellKind.Exit) Then
+                    If (gem.Kind <> CellKind.Stopper) Then
                         Me.StartSpread(previousSelectedGem, gem)
                     End If
                 Else
-                    If (previousSelectedGem.Kind <> CellKind.Exit OrElse (previousSelectedGem.Kind = CellKind.Exit AndAlso previousSelectedGem.Power = 1)) Then
+                    If (previousSelectedGem.Kind <> CellKind.Stopper OrElse (previousSelectedGem.Kind = CellKind.Stopper AndAlso previousSelectedGem.Power = 1)) Then
                         Me.StartSwap(gem, previousSelectedGem, True)
                     End If
                 End If
@@ -564,9 +564,9 @@ doChecks:
                 lineColor = WildcardValue
                 ' When both cells are Power 1 stoppers the colour stays WildcardValue, and
                 ' IsMatchingCell then accepts any cell on the board.
-                If (first.Kind <> CellKind.Exit) Then
+                If (first.Kind <> CellKind.Stopper) Then
                     lineColor = first.Color
-                ElseIf (second.Kind <> CellKind.Exit) Then
+                ElseIf (second.Kind <> CellKind.Stopper) Then
                     lineColor = second.Color
                 End If
 
@@ -650,9 +650,9 @@ doChecks:
 
                 ' get the color
                 lineColor = WildcardValue
-                If (first.Kind <> CellKind.Exit) Then
+                If (first.Kind <> CellKind.Stopper) Then
                     lineColor = first.Color
-                ElseIf (second.Kind <> CellKind.Exit) Then
+                ElseIf (second.Kind <> CellKind.Stopper) Then
                     lineColor = second.Color
                 End If
 
@@ -713,19 +713,19 @@ doChecks:
                     ' Special tiles that can be used on their own
 
                     Dim gem As Cell = Me.Cells(x, y)
-                    If (gem.Kind = CellKind.Exit) Then
+                    If (gem.Kind = CellKind.Stopper) Then
                         If (gem.Power = 0) Then
                             ' Shift
-                            If (gem.X > 0 AndAlso Me.Cells(gem.X - 1, gem.Y).Kind <> CellKind.Exit) Then
+                            If (gem.X > 0 AndAlso Me.Cells(gem.X - 1, gem.Y).Kind <> CellKind.Stopper) Then
                                 lines.Add(New Segment(New Point(gem.X, gem.Y), New Point(gem.X - 1, gem.Y)))
                             End If
-                            If (gem.X < 7 AndAlso Me.Cells(gem.X + 1, gem.Y).Kind <> CellKind.Exit) Then
+                            If (gem.X < 7 AndAlso Me.Cells(gem.X + 1, gem.Y).Kind <> CellKind.Stopper) Then
                                 lines.Add(New Segment(New Point(gem.X, gem.Y), New Point(gem.X + 1, gem.Y)))
                             End If
-                            If (gem.Y > 0 AndAlso Me.Cells(gem.X, gem.Y - 1).Kind <> CellKind.Exit) Then
+                            If (gem.Y > 0 AndAlso Me.Cells(gem.X, gem.Y - 1).Kind <> CellKind.Stopper) Then
                                 lines.Add(New Segment(New Point(gem.X, gem.Y), New Point(gem.X, gem.Y - 1)))
                             End If
-                            If (gem.Y < 7 AndAlso Me.Cells(gem.X, gem.Y + 1).Kind <> CellKind.Exit) Then
+                            If (gem.Y < 7 AndAlso Me.Cells(gem.X, gem.Y + 1).Kind <> CellKind.Stopper) Then
                                 lines.Add(New Segment(New Point(gem.X, gem.Y), New Point(gem.X, gem.Y + 1)))
                             End If
                         ElseIf (gem.Power <> 1) Then
@@ -772,12 +772,12 @@ doChecks:
         End Function
 
         Public Sub ClearMatch(ByVal gemLine As List(Of Cell))
-            Dim hasWall As Boolean
+            Dim hasBomb As Boolean
             Dim lineColor As Integer = -1
             Dim i As Integer
             Dim tile As Cell
             For i = 0 To gemLine.Count - 1
-                If (gemLine(i).Kind <> CellKind.Exit) Then
+                If (gemLine(i).Kind <> CellKind.Stopper) Then
                     lineColor = gemLine(i).Color
                     Exit For
                 End If
@@ -797,18 +797,18 @@ doChecks:
                 Audio.SoundPlayer.PlaySound(SoundSlot1, Channel0)
             End If
 
-            hasWall = False
+            hasBomb = False
             Dim j As Integer
             For j = 0 To gemLine.Count - 1
                 tile = gemLine(j)
-                If (tile.Kind = CellKind.Wall) Then
-                    hasWall = True
+                If (tile.Kind = CellKind.Bomb) Then
+                    hasBomb = True
                     Exit For
                 End If
             Next
 
-            ' A Wall anywhere in the line turns the clear into an area blast.
-            If (hasWall) Then
+            ' A Bomb anywhere in the line turns the clear into an area blast.
+            If (hasBomb) Then
                 Me.ExplodeArea(gemLine)
             Else
                 Me.StartRemoval(gemLine, False, True, 0)
@@ -821,7 +821,7 @@ doChecks:
 
         ' Returns what the number of points this is worth.
         Public Function GetCellScore(ByVal gem As Cell) As Integer
-            If (gem.Kind = CellKind.Exit) Then
+            If (gem.Kind = CellKind.Stopper) Then
                 Return 0
             End If
 
@@ -942,8 +942,8 @@ doChecks:
 #Region "Blast"
         ''' <summary>
         ''' The line comes from FindMatchLines in scan order, so its first cell has the lowest
-        ''' coordinates and its last the highest. This is only reached with a line holding a Wall
-        ''' cell, which is not Exit, so lineColor below is always set.
+        ''' coordinates and its last the highest. This is only reached with a line holding a Bomb
+        ''' cell, which is not a Stopper, so lineColor below is always set.
         ''' </summary>
         Public Sub ExplodeArea(ByVal gemLine As List(Of Cell))
             Audio.SoundPlayer.PlaySound(SoundSlot4, Channel0)
@@ -978,14 +978,14 @@ doChecks:
             Next
 
             Dim added As List(Of Cell)
-' Each Wall in the area pulls in its own 3x3 neighbourhood. The pass repeats until nothing new is
-' added, so walls reached by the blast chain on. Every pass adds at least one cell not yet in the
+' Each Bomb in the area pulls in its own 3x3 neighbourhood. The pass repeats until nothing new is
+' added, so bombs reached by the blast chain on. Every pass adds at least one cell not yet in the
 ' area, so it ends after at most 64 passes.
 Stage2:
             added = New List(Of Cell)
             For i = 0 To area.Count - 1
                 gem = area(i)
-                If (gem.Kind = CellKind.Wall) Then
+                If (gem.Kind = CellKind.Bomb) Then
                     minX = Math.Max(gem.X - 1, 0)
                     minY = Math.Max(gem.Y - 1, 0)
                     maxX = Math.Min(gem.X + 1, 7)
@@ -1031,12 +1031,12 @@ Stage2:
             Dim edges As New List(Of Cell)
             For i = 0 To area.Count - 1
                 gem = area(i)
-                If (gem.Kind <> CellKind.Wall AndAlso Not gemLine.Contains(gem) AndAlso (gem.X = minX Or gem.X = maxX Or gem.Y = minY Or gem.Y = maxY)) Then
+                If (gem.Kind <> CellKind.Bomb AndAlso Not gemLine.Contains(gem) AndAlso (gem.X = minX Or gem.X = maxX Or gem.Y = minY Or gem.Y = maxY)) Then
                     edges.Add(gem)
                 End If
             Next
 
-            ' Half of the non-wall edge cells outside the line, rounded down (7 give 3), are
+            ' Half of the non-bomb edge cells outside the line, rounded down (7 give 3), are
             ' dropped at random so the blast outline is ragged.
             i = edges.Count \ 2
             While (i > 0)
@@ -1049,7 +1049,7 @@ Stage2:
 
             Dim lineColor As Integer = -1
             For k = 0 To gemLine.Count - 1
-                If (gemLine(k).Kind <> CellKind.Exit) Then
+                If (gemLine(k).Kind <> CellKind.Stopper) Then
                     lineColor = gemLine(k).Color
                     Exit For
                 End If
@@ -1074,7 +1074,7 @@ Stage2:
             For i = 0 To area.Count - 1
                 gem = area(i)
                 gem.IsFlagged = False
-                If (gem.Kind = CellKind.Exit) Then
+                If (gem.Kind = CellKind.Stopper) Then
                     ' Power is 0 to 5 from MarkSpecialTile, matching the six KindCounts slots.
                     Me.Clearing.KindCounts(gem.Power) += 1
                 End If
@@ -1214,7 +1214,7 @@ Redo:
             End If
 
             Dim gem As Cell = Me.Cells(x, y)
-            If (gem.Kind = CellKind.Exit) Then
+            If (gem.Kind = CellKind.Stopper) Then
                 Return (gem.Power = 1)
             End If
             Return (color = gem.Color)
@@ -1222,7 +1222,7 @@ Redo:
 
 
         ''' <summary>
-        ''' Lines of three or fewer are left as they are. A four becomes a Wall half the time and a
+        ''' Lines of three or fewer are left as they are. A four becomes a Bomb half the time and a
         ''' stopper otherwise, and five or more always gives a stopper.
         ''' </summary>
         Public Sub MarkSpecialTile(ByVal line As List(Of Cell))
@@ -1241,7 +1241,7 @@ Redo:
             End If
             If (makeBomb) Then
                 ' Morph into bomb
-                tile.Kind = CellKind.Wall
+                tile.Kind = CellKind.Bomb
                 Dim oldCost As Integer = tile.Color
                 ' Needs at least two distinct TileValues, or this loop never ends.
                 Do
@@ -1251,7 +1251,7 @@ Redo:
                 Audio.SoundPlayer.PlaySound(SoundSlot9, Channel0)
             Else
                 ' Morph into stopper 
-                tile.Kind = CellKind.Exit
+                tile.Kind = CellKind.Stopper
                 ' Values 0 to 5 cover every Power handled in OnCellSelected and GetHintMoves.
                 tile.Power = Me.Rng.Next Mod 6
                 Audio.SoundPlayer.PlaySound(SoundSlot10, Channel0)

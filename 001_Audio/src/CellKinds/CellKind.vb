@@ -4,7 +4,7 @@ Namespace CellKinds
 ''' </summary>
 Public Enum CellKind
     Empty = 0
-    Wall = 1
-    [Exit] = 2
+    Bomb = 1
+    Stopper = 2
 End Enum
 End Namespace

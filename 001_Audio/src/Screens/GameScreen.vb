@@ -120,15 +120,15 @@ Friend Class GameScreen
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         MyBase.OnPaint(e)
         Dim size As Integer = Geometry2.Layout.CellSize
-        Dim wallPen As New Pen(Color.White, 5), selectedPen As New Pen(Color.White, 3)
+        Dim bombPen As New Pen(Color.White, 5), selectedPen As New Pen(Color.White, 3)
         For Each gem As Grid.Cell In Game.GetAllCells()
             Dim bounds As New Rectangle(gem.ScreenX + gem.OffsetX, gem.ScreenY + gem.OffsetY, size, size)
             Dim fill As New SolidBrush(TileColors(gem.Color))
             e.Graphics.FillRectangle(fill, Rectangle.Inflate(bounds, -2, -2))
-            If gem.Kind = CellKinds.CellKind.Wall Then
-                ' A Wall wears a thick white frame.
-                e.Graphics.DrawRectangle(wallPen, Rectangle.Inflate(bounds, -6, -6))
-            ElseIf gem.Kind = CellKinds.CellKind.Exit Then
+            If gem.Kind = CellKinds.CellKind.Bomb Then
+                ' A Bomb wears a thick white frame.
+                e.Graphics.DrawRectangle(bombPen, Rectangle.Inflate(bounds, -6, -6))
+            ElseIf gem.Kind = CellKinds.CellKind.Stopper Then
                 ' A stopper is black, with its Power in its colour.
                 e.Graphics.FillRectangle(Brushes.Black, Rectangle.Inflate(bounds, -6, -6))
                 e.Graphics.DrawString(CStr(gem.Power), Game.Fonts(0), fill, bounds.X + size \ 3, bounds.Y + size \ 4)
@@ -138,7 +138,7 @@ Friend Class GameScreen
             End If
             fill.Dispose()
         Next
-        wallPen.Dispose()
+        bombPen.Dispose()
         selectedPen.Dispose()
         For Each label As Effects.Style In Game.FloatingTexts
             e.Graphics.DrawString(label.Text, Game.Fonts(0), label.Fill, label.X, label.Y)
