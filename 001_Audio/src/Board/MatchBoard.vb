@@ -1069,14 +1069,14 @@ Stage2:
 
             Me.Clearing.Particles.Clear()
             For i = 0 To 5
-                Me.Clearing.KindCounts(i) = 0
+                Me.Clearing.PowerCounts(i) = 0
             Next
             For i = 0 To area.Count - 1
                 gem = area(i)
                 gem.IsFlagged = False
                 If (gem.Kind = CellKind.Stopper) Then
-                    ' Power is 0 to 5 from MarkSpecialTile, matching the six KindCounts slots.
-                    Me.Clearing.KindCounts(gem.Power) += 1
+                    ' Power is 0 to 5 from MarkSpecialTile, matching the six PowerCounts slots.
+                    Me.Clearing.PowerCounts(gem.Power) += 1
                 End If
                 gem.Kind = CellKind.Empty
                 gem.Depth = gem.Color
@@ -1120,7 +1120,7 @@ Redo:
             Me.Spreading.Outlines.Clear()
             Me.Spreading.Source = Nothing
 
-            Me.Spreading.TargetType = gemRightClicked.Color
+            Me.Spreading.TargetColor = gemRightClicked.Color
             Me.Spreading.Origin = gemRightClicked
             Me.Spreading.Step = 0
             Me.Spreading.Progress = 0
@@ -1136,7 +1136,7 @@ Redo:
 
                     ' Visited gets every plain gem of the target colour plus the clicked cell
                     ' itself, even when that cell is special.
-                    If ((tile.Color = Me.Spreading.TargetType AndAlso tile.Kind = CellKind.Empty) OrElse tile Is gemRightClicked) Then
+                    If ((tile.Color = Me.Spreading.TargetColor AndAlso tile.Kind = CellKind.Empty) OrElse tile Is gemRightClicked) Then
                         Me.Spreading.Visited.Add(tile)
                     End If
                 Next
@@ -1276,7 +1276,7 @@ Redo:
             Public Visited As New List(Of Cell)
             Public Outlines As New List(Of Shapes.ShapeOutline)
             Public Source As Cell
-            Public TargetType As Integer
+            Public TargetColor As Integer
             Public Origin As Cell
         End Class
         Public Class SwapState
@@ -1336,7 +1336,7 @@ Redo:
             Public Removed As New List(Of Cell)
             Public Affected As New List(Of Cell)
             Public Particles As New List(Of Stats)
-            Public KindCounts(5) As Integer
+            Public PowerCounts(5) As Integer
             Public Frame As Integer
             Public Phase As Integer
             Public Age As Integer
